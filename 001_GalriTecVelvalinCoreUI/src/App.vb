@@ -1,0 +1,33 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+''' <summary>
+''' Holds the settings shared across the app. The shared constructor runs once, before the first use
+''' of App.Configuration.
+''' </summary>
+Public Class App
+    Public Shared Configuration As AppConfig
+
+    Shared Sub New()
+        ' reads the user settings.
+
+        Configuration = New AppConfig()
+        Try
+            Configuration.Initialize()
+        Catch ex As Exception
+            Dim strSourceFile As String
+            ' The unreadable settings file is renamed aside, so the second Initialize cannot read
+            ' the same file again.
+            strSourceFile = CType(Configuration.Provider, Westwind.Utilities.Configuration.JsonFileConfigurationProvider(Of AppConfig)).JsonConfigurationFile
+            ' The name is "AppConfig-" plus a 14-digit local timestamp and ".baj". It is unique
+            ' per second.
+            Dim strFN As String = String.Format("{0}-{1}.baj", "AppConfig", Now.ToString("yyyyMMddHHmmss"))
+            Dim strTargetFile As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(strSourceFile), strFN)
+            System.IO.File.Move(strSourceFile, strTargetFile)
+            Configuration = New AppConfig()
+            Configuration.Initialize()
+            NorthernApex.Logger.AppLogger.LogMsgUncond(NorthernApex.Logger.LogLevel.DEBUG, "AppConfig exception: {0}", ex)
+        End Try
+    End Sub
+
+End Class
