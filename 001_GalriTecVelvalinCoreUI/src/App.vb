@@ -26,7 +26,7 @@ Public Class App
             System.IO.File.Move(strSourceFile, strTargetFile)
             Configuration = New AppConfig()
             Configuration.Initialize()
-            NorthernApex.Logger.AppLogger.LogMsgUncond(NorthernApex.Logger.LogLevel.DEBUG, "AppConfig exception: {0}", ex)
+            RenleTro.Logger.AppLogger.LogMsgUncond(RenleTro.Logger.LogLevel.DEBUG, "AppConfig exception: {0}", ex)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
-Imports NorthernApex.Evermark
-Imports NorthernApex.Evermark.Core
-Imports NorthernApex.Logger
+Imports RenleTro.Evermark
+Imports RenleTro.Velvalin.Core
+Imports RenleTro.Logger
 Imports System.ServiceModel
 ''' <summary>
 ''' Each call opens its own client to the central service and closes it before returning.

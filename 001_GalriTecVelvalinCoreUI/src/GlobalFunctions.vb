@@ -14,8 +14,8 @@ Module GlobalFunctions
             lstrConfigDir = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             ' Illegal file-name characters are stripped from the company and product names before
             ' they become folder names.
-            lstrConfigDir = System.IO.Path.Combine(lstrConfigDir, NorthernApex.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.CompanyName, ""))
-            lstrConfigDir = System.IO.Path.Combine(lstrConfigDir, NorthernApex.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.ProductName, ""))
+            lstrConfigDir = System.IO.Path.Combine(lstrConfigDir, RenleTro.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.CompanyName, ""))
+            lstrConfigDir = System.IO.Path.Combine(lstrConfigDir, RenleTro.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.ProductName, ""))
         End If
 
         Return lstrConfigDir

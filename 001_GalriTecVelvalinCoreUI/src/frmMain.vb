@@ -1,4 +1,4 @@
-Imports RenleTro.Evermark.Core
+Imports RenleTro.Velvalin.Core
 Imports RenleTro.Evermark.Core.txtManagement
 Imports RenleTro.Logger
 Imports RenleTro.Threading

@@ -1,4 +1,4 @@
-Imports NorthernApex
+Imports RenleTro
 Imports Westwind.Utilities.Configuration
 
 ''' <summary>
@@ -120,7 +120,7 @@ Public Class [App]
                 Configuration = New AppConfig()
                 Configuration.Initialize()
                 ' Reached only after the retry succeeds.
-                NorthernApex.Logger.AppLogger.LogMsgUncond(Logger.LogLevel.Fatal, "Failed to load configuration file. Creating default configuration. Error: ""{0}"".", ex)
+                RenleTro.Logger.AppLogger.LogMsgUncond(Logger.LogLevel.Fatal, "Failed to load configuration file. Creating default configuration. Error: ""{0}"".", ex)
             End Try
         End If
     End Sub
@@ -128,6 +128,9 @@ Public Class [App]
 End Class
 
 Friend Module GlobalFunctions
+    ''' <summary>The settings file's name in the application-data folder.</summary>
+    Friend Const ConfigFileName As String = AppConfig.MyAssemblyName & ".config"
+
     Friend Function CommonApplicationDataDirectory() As String
         ' The static local caches the path, so it is computed once per process.
         Static appData As String = Nothing

@@ -1,10 +1,10 @@
 Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Timers
-Imports NorthernApex
-Imports NorthernApex.Data
-Imports NorthernApex.Logger
-Imports NorthernApex.Threading
+Imports RenleTro
+Imports RenleTro.Data
+Imports RenleTro.Logger
+Imports RenleTro.Threading
 
 ''' <summary>
 ''' Purges old rows on the manager thread. The timer only signals this thread, and the work runs

@@ -18,7 +18,7 @@ Partial Public Class WoodTRACKCoreService
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
         ' Captured at the start and written with the elapsed time at the end, and the log line
         ' also carries the literal method name.
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreTicketLogResponse = New CoreTicketLogResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -33,14 +33,14 @@ Partial Public Class WoodTRACKCoreService
         Dim pVelvalinLabel As VelvalinLabel = Nothing
         '
         '   Attempts the data access call within a scoped database connection container.
-        Using cConn As New SqlConnection(GetConnectionString)
+        Using cConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
             ' Authentication needs the open connection, so a failed open skips it and returns the
             ' connection error instead.
-            If (OpenDatabaseConnection(cConn, strError)) Then
+            If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(cConn, AuthToken)
+                pClientData = FindStationBy(cConn, AuthToken)
                 ' Both a Nothing result and a result flagged IsError count as failed
                 ' authentication, and neither the event nor any data access follows.
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
@@ -49,7 +49,7 @@ Partial Public Class WoodTRACKCoreService
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalTicketLog_GetByLabelNum")
                     '
                     '   Triggers the data access object to query the Ticket Log record.
-                    If (TicketLog_GetByLabelNum(cConn, LabelNum, strMsg, pVelvalinLabel) = False) Then
+                    If (GetVelvalinLabelById(cConn, LabelNum, strMsg, pVelvalinLabel) = False) Then
                         ' A False result with an empty strMsg is read as "no matching row". A
                         ' non-empty strMsg is read as a query failure and mapped to
                         ' DatabaseQueryFailed. The data call must keep to this convention for the
@@ -109,7 +109,7 @@ Partial Public Class WoodTRACKCoreService
         ' returns early, so the duration is logged once per call, though an exception thrown
         ' inside would skip the log.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreTicketLogResponse = New CoreTicketLogResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -124,19 +124,19 @@ Partial Public Class WoodTRACKCoreService
         Dim strLabelNum As String = String.Empty
         '
         '   Attempts the data access call within a scoped database connection container.
-        Using cConn As New SqlConnection(GetConnectionString)
+        Using cConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(cConn, strError)) Then
+            If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(cConn, AuthToken)
+                pClientData = FindStationBy(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalTicketLog_GetHighestLabelNum")
                     '
                     '   Triggers the data access object to query the highest Label Number.
-                    If (TicketLog_GetHighestLabelNum(cConn, Direction, strMsg, strLabelNum) = False) Then
+                    If (GetExistingForkliftLocation(cConn, Direction, strMsg, strLabelNum) = False) Then
                         ' Same convention as in InternalTicketLog_GetByLabelNum: an empty strMsg
                         ' means nothing was found, and a non-empty one means the query failed.
                         If (strMsg = String.Empty) Then
@@ -200,7 +200,7 @@ Partial Public Class WoodTRACKCoreService
         '
         '   Instruments the processing time for this utility function.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreFGItemCodeLogResponse = New CoreFGItemCodeLogResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -214,19 +214,19 @@ Partial Public Class WoodTRACKCoreService
 
         '
         '   Attempts the data access call within a scoped database connection container.
-        Using cConn As New SqlConnection(GetConnectionString)
+        Using cConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(cConn, strError)) Then
+            If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(cConn, AuthToken)
+                pClientData = FindStationBy(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalFGItemCode_GetAll")
                     '
                     '   Triggers the data access object to query all FG Item Code records.
-                    If (FGItemCode_GetAll(cConn, strMsg, pResponse.FGItemCodeList) = False) Then
+                    If (GetFGItemCodeList(cConn, strMsg, pResponse.FGItemCodeList) = False) Then
                         If (strMsg = String.Empty) Then
                             pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The query to get the Information " +
                                                "record found no matching records for the specified Inbound Unit.")
@@ -279,7 +279,7 @@ Partial Public Class WoodTRACKCoreService
         '
         '   Instruments the processing time for this utility function.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreResponse = New CoreResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -291,15 +291,15 @@ Partial Public Class WoodTRACKCoreService
         Dim bDoCommit As Boolean = True
         '
         '   Declares the data store connection object.
-        Using pConn As New SqlConnection(GetConnectionString)
+        Using pConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(pConn, strError)) Then
+            If (OpenConnection(pConn, strError)) Then
                 '
                 '   Create a SQL Command object and possibly start a database transaction.
                 Dim pCmd As SqlCommand = pConn.CreateCommand
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(pConn, AuthToken)
+                pClientData = FindStationBy(pConn, AuthToken)
                 ' Authentication runs on the open connection before the transaction begins, so the
                 ' station lookup is not part of the transaction. Once BeginTransaction is called,
                 ' ADO.NET requires every command on this connection to carry that transaction,
@@ -325,7 +325,7 @@ Partial Public Class WoodTRACKCoreService
                         AppLogger.LogMsg(LogLevel.Debug, "Entering the data store transaction with a TRUE Commit value.")
                         '
                         '   Triggers the data access object to persist the Unit Master record.
-                        bDoCommit = UnitMaster_Insert(pCmd, pUnitMaster, pResponse.ErrMsg)
+                        bDoCommit = InsertNewUnitMaster(pCmd, pUnitMaster, pResponse.ErrMsg)
                         '
                     End If
                     '
@@ -415,7 +415,7 @@ Partial Public Class WoodTRACKCoreService
         '
         '   Instruments the processing time for this utility function.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreResponse = New CoreResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -427,15 +427,15 @@ Partial Public Class WoodTRACKCoreService
         Dim bDoCommit As Boolean = True
         '
         '   Declares the data store connection object.
-        Using pConn As New SqlConnection(GetConnectionString)
+        Using pConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(pConn, strError)) Then
+            If (OpenConnection(pConn, strError)) Then
                 '
                 '   Create a SQL Command object and possibly start a database transaction.
                 Dim pCmd As SqlCommand = pConn.CreateCommand
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(pConn, AuthToken)
+                pClientData = FindStationBy(pConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
@@ -457,7 +457,7 @@ Partial Public Class WoodTRACKCoreService
                         AppLogger.LogMsg(LogLevel.Debug, "Entering the data store transaction with a TRUE Commit value.")
                         '
                         '   Triggers the data access object to persist the Unit Master record.
-                        bDoCommit = UnitMaster_Update(pCmd, pUnitMaster, pResponse.ErrMsg)
+                        bDoCommit = UpdateUnitMaster(pCmd, pUnitMaster, pResponse.ErrMsg)
                         '
                     End If
                     '
@@ -547,7 +547,7 @@ Partial Public Class WoodTRACKCoreService
         '
         '   Instruments the processing time for this utility function.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreUnitMasterResponse = New CoreUnitMasterResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -559,19 +559,19 @@ Partial Public Class WoodTRACKCoreService
         Dim strMsg As String = String.Empty
         '
         '   Attempts the data access call within a scoped database connection container.
-        Using cConn As New SqlConnection(GetConnectionString)
+        Using cConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(cConn, strError)) Then
+            If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(cConn, AuthToken)
+                pClientData = FindStationBy(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalUnitMaster_GetByInboundUnit")
                     '
                     '   Triggers the data access object to query the Unit Master records.
-                    If (UnitMaster_GetByInboundUnit(cConn, InboundUnit, strMsg, pResponse.UnitMasterList) = False) Then
+                    If (GetUnitMastersForProductionRun(cConn, InboundUnit, strMsg, pResponse.UnitMasterList) = False) Then
                         ' Unlike the ticket lookups, strMsg is not inspected here, so every False
                         ' result gets the same error whatever the cause.
                         pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The WoodTRACKDA.UnitMaster_GetByInboundUnit() method call failed for the specified Inbound Unit value.")
@@ -620,7 +620,7 @@ Partial Public Class WoodTRACKCoreService
         '
         '   Instruments the processing time for this utility function.
         Dim cStopWatch As Stopwatch = Stopwatch.StartNew()
-        Dim strMethodName As String = GetCurrentMethodName()
+        Dim strMethodName As String = GetMethodName()
         '
         '   Declares the response object, initializes the error object for an unhandled error.
         Dim pResponse As CoreUnitMasterResponse = New CoreUnitMasterResponse(ErrorCode.Unhandled, CSSTR_UNHANDLED)
@@ -632,19 +632,19 @@ Partial Public Class WoodTRACKCoreService
         Dim strMsg As String = String.Empty
         '
         '   Attempts the data access call within a scoped database connection container.
-        Using cConn As New SqlConnection(GetConnectionString)
+        Using cConn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim strError As String = ""
-            If (OpenDatabaseConnection(cConn, strError)) Then
+            If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = AuthenticateCoreClient(cConn, AuthToken)
+                pClientData = FindStationBy(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalUnitMaster_GetByInboundAndOutboundUnit")
                     '
                     '   Triggers the data access object to query the Unit Master records.
-                    If (UnitMaster_GetByInboundAndOutboundUnit(cConn, InboundUnit, OutboundUnit, strMsg, pResponse.UnitMasterList) = False) Then
+                    If (GetUnitMastersForProductionRunRange(cConn, InboundUnit, OutboundUnit, strMsg, pResponse.UnitMasterList) = False) Then
                         pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The WoodTRACKDA.UnitMaster_GetByInboundAndOutboundUnit() method call failed for the specified Inbound Unit value.")
                     Else
 

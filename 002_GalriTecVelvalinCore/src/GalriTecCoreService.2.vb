@@ -1,10 +1,10 @@
 Imports System.ServiceModel
-Imports NorthernApex.Evermark.Core
-Imports NorthernApex.Data
+Imports RenleTro.Velvalin.Core
+Imports RenleTro.Data
 Imports System.Data.SqlClient
-Imports NorthernApex.Logger
+Imports RenleTro.Logger
 
-Partial Public Class GalriTecCoreService
+Partial Public Class WoodTRACKCoreService
     Implements ICoreService
 
     ''' <summary>
@@ -37,11 +37,11 @@ Partial Public Class GalriTecCoreService
         Dim station As StationMaster = Nothing
         Dim viable As Boolean = True
 
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
                 Dim trans As SqlTransaction
                 Dim cmd As SqlCommand = cn.CreateCommand()
-                station = GetStationFromAuthToken(cn, AuthToken)
+                station = FindStationBy(cn, AuthToken)
 
                 ' A Nothing station falls through with no change, so the caller gets the initial
                 ' UnknownError and no transaction is opened.
@@ -50,7 +50,7 @@ Partial Public Class GalriTecCoreService
                     If station.IsError Then
                         result.SetError(station.ErrCode, station.ErrMsg)
                     Else
-                        RaiseEvent OnTransactionReceived(station, "TableMaster_Insert")
+                        RaiseEvent ClientTransactionReceived(station, "TableMaster_Insert")
 
                         ' The transaction starts only after the token check, so the station lookup
                         ' is never part of it. ADO.NET requires every command run on a connection
@@ -64,7 +64,7 @@ Partial Public Class GalriTecCoreService
                             result.ClearError()
 
                             AppLogger.LogMsg(LogLevel.Debug, "CORE: TableMaster_Insert")
-                            viable = InsertTableMaster(cmd, pTableMaster, result.ErrMsg)
+                            viable = AddTableMaster(cmd, pTableMaster, result.ErrMsg)
                         End If
 
                         If viable Then
@@ -120,18 +120,18 @@ Partial Public Class GalriTecCoreService
         Dim station As StationMaster = Nothing
         Dim viable As Boolean = True
 
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
                 Dim trans As SqlTransaction
                 Dim cmd As SqlCommand = cn.CreateCommand()
-                station = GetStationFromAuthToken(cn, AuthToken)
+                station = FindStationBy(cn, AuthToken)
 
                 If station Is Nothing Then
                 Else
                     If station.IsError Then
                         result.SetError(station.ErrCode, station.ErrMsg)
                     Else
-                        RaiseEvent OnTransactionReceived(station, "TableMaster_Update")
+                        RaiseEvent ClientTransactionReceived(station, "TableMaster_Update")
 
                         trans = cn.BeginTransaction("TableMaster_Update")
                         cmd.Transaction = trans
@@ -192,22 +192,22 @@ Partial Public Class GalriTecCoreService
         Dim station As StationMaster = Nothing
         Dim out_Msg As String = String.Empty
 
-        Using cn As New SqlConnection(DbConnectionString)
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             ' Lookups read straight off the connection with no transaction, unlike the insert and
             ' update paths.
-            If ConfigureAndValidateConnection(cn) Then
-                station = GetStationFromAuthToken(cn, AuthToken)
+            If OpenConnection(cn) Then
+                station = FindStationBy(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
                     result.SetError(station.ErrCode, station.ErrMsg)
                 Else
-                    RaiseEvent OnTransactionReceived(station, "TableMaster_GetByRecordId")
+                    RaiseEvent ClientTransactionReceived(station, "TableMaster_GetByRecordId")
 
                     ' The helper fills result.TableMasterList, and its count after the call
                     ' decides between the empty-result error and success. A failed query and an
                     ' empty one are reported with different codes.
-                    If Not GetTableMasterFromRecordId(cn, RecordId, out_Msg, result.TableMasterList) Then
+                    If Not GetTableMasters(cn, RecordId, out_Msg, result.TableMasterList) Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
                         result.SetError(ErrorCode.InvalidUserNamePassword, "No record was selected for the specified ID")
@@ -241,17 +241,17 @@ Partial Public Class GalriTecCoreService
         Dim station As StationMaster = Nothing
         Dim out_Msg As String = String.Empty
 
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
-                station = GetStationFromAuthToken(cn, AuthToken)
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
+                station = FindStationBy(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
                     result.SetError(station.ErrCode, station.ErrMsg)
                 Else
-                    RaiseEvent OnTransactionReceived(station, "TableMaster_GetByTableName")
+                    RaiseEvent ClientTransactionReceived(station, "TableMaster_GetByTableName")
 
-                    If Not GetTableMasterFromTableName(cn, TableName, out_Msg, result.TableMasterList) Then
+                    If Not GetTableMasterByName(cn, TableName, out_Msg, result.TableMasterList) Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
                         result.SetError(ErrorCode.InvalidUserNamePassword, "No record was selected for the specified ID")
@@ -286,17 +286,17 @@ Partial Public Class GalriTecCoreService
         Dim station As StationMaster = Nothing
         Dim out_Msg As String = String.Empty
 
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
-                station = GetStationFromAuthToken(cn, AuthToken)
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
+                station = FindStationBy(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
                     result.SetError(station.ErrCode, station.ErrMsg)
                 Else
-                    RaiseEvent OnTransactionReceived(station, "TableMaster_GetAll")
+                    RaiseEvent ClientTransactionReceived(station, "TableMaster_GetAll")
 
-                    If Not GetTableMasterRecords(cn, out_Msg, result.TableMasterList) Then
+                    If Not GetTableMasters(cn, out_Msg, result.TableMasterList) Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
                         result.SetError(ErrorCode.InvalidUserNamePassword, "No records were selected")
@@ -343,9 +343,9 @@ Partial Public Class GalriTecCoreService
         Dim methodName As String = GetMethodName()
         Dim station As StationMaster = Nothing
 
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
-                station = GetStationFromAuthToken(cn, AuthToken)
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
+                station = FindStationBy(cn, AuthToken)
 
                 ' An unknown or failing token ends the log-off without any signal to the caller,
                 ' since this is a Sub and returns nothing.
@@ -360,14 +360,14 @@ Partial Public Class GalriTecCoreService
                 ' 2) Set the stationLogin record AsLoggedON = 0
                 ' Secondly, we won't have a valid sessionID; In which case we don't need to do anything.
 
-                If Not LogStationOffWithAuthToken(cn, station) Then
+                If Not UpdateStationTokens(cn, station) Then
                     AppLogger.LogMsg(LogLevel.Warn, "The authtoken did not actually result in a station turning on. StationInformation:[{0}] DEBUG", station.ToString)
                 End If
 
                 ' This fires whenever the token resolved to a station. That includes the case
                 ' where LogStationOffWithAuthToken returned False and only the warning above was
                 ' written.
-                RaiseEvent ClientConnectionStatusChanged(station, False)
+                RaiseEvent ClientConnectionChanged(station, False)
 
             End If
         End Using
@@ -392,10 +392,10 @@ Partial Public Class GalriTecCoreService
         Dim methodName As String = GetMethodName()
         Dim result As New CoreResponse(ErrorCode.UnknownError, "Hello")
         Dim station As StationMaster = Nothing
-        Using cn As New SqlConnection(DbConnectionString)
-            If ConfigureAndValidateConnection(cn) Then
+        Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(cn) Then
                 ' Step 1: Get the station's information
-                station = GetStationFromAuthToken(cn, AuthToken)
+                station = FindStationBy(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
@@ -407,7 +407,7 @@ Partial Public Class GalriTecCoreService
 
                     ' Handlers run before the response is returned, and an exception from one
                     ' escapes this method instead of returning the response.
-                    RaiseEvent ClientStatusUpdated(station, Status)
+                    RaiseEvent ClientStatusUpdate(station, Status)
                 End If
 
             Else
@@ -424,7 +424,7 @@ Partial Public Class GalriTecCoreService
     ''' the caller. Parameters are cleared first so the same command can be reused for several
     ''' labels.
     ''' </summary>
-    Friend Shared Function InsertNewEvermarkLabelForStation(ByVal sqlCmd As SqlCommand, ByVal station As EvermarkLabel, ByRef out_Msg As String) As Boolean
+    Friend Shared Function InsertNewEvermarkLabelForStation(ByVal sqlCmd As SqlCommand, ByVal station As VelvalinLabel, ByRef out_Msg As String) As Boolean
         Dim status As Boolean = False
 
         Try

@@ -3,16 +3,16 @@ Imports System.Data.SqlClient
 Imports System.Net.Mail
 Imports System.Runtime.Remoting.Messaging
 Imports System.ServiceModel
-Imports NorthernApex.Data
-Imports NorthernApex.Evermark
-Imports NorthernApex.Evermark.Core
-Imports NorthernApex.Logger
-Imports NorthernApex.Status
-Imports NorthernApex.Utility
+Imports RenleTro.Data
+Imports RenleTro.Evermark
+Imports RenleTro.Velvalin.Core
+Imports RenleTro.Logger
+Imports RenleTro.Status
+Imports RenleTro.Utility
 Imports GalriTec.Velvalin.DBAccess
 Imports GalriTec.Velvalin.Utility
 
-Partial Public Class GalriTecCoreService
+Partial Public Class WoodTRACKCoreService
     Implements ICoreService
 
 

@@ -6,15 +6,9 @@ Imports RenleTro.Logger.AppLogger
 Imports System.Data
 Imports System.Data.SqlClient
 
-Partial Public Class GalriTecCoreService
+Partial Public Class WoodTRACKCoreService
     Implements ICoreService
 
-    ''' <summary>
-    ''' This event is Shared, so its handlers receive calls from every service instance and from
-    ''' direct calls to the Shared Internal methods. It is raised only after the token check
-    ''' passes, so subscribers never see requests with a rejected token.
-    ''' </summary>
-    Public Shared Event clientTransactionReceived As ClientTransactionReceivedDelegate
 
     '**INTERNAL SERVICE METHODS**
     Public Shared Function InternalUnitMaster_GetByDateRange(AuthToken As String, ByVal StartDate As Date, ByVal EndDate As DateTime) As CoreUnitMasterResponse
@@ -32,17 +26,17 @@ Partial Public Class GalriTecCoreService
         Dim stnInfo As StationMaster = Nothing
         Dim userMsg As String = String.Empty
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+            If OpenConnection(conn, sTitle) Then
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     ' The name reported is the Internal method's name, not the contract
                     ' method's, because GetCurrentMethod is evaluated here. Handlers run
                     ' synchronously before the query, so a slow handler adds to every call's
                     ' time.
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetUnitMasterInfoListByDateRange(conn, StartDate, EndDate, userMsg, retval.UnitMasterList) Then
+                    If Not GetUnitMastersForDateRange(conn, StartDate, EndDate, userMsg, retval.UnitMasterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get mapping data.")
                         GoTo _ReturnRetval
                     End If
@@ -90,13 +84,13 @@ _ReturnRetval:
         Dim stnInfo As StationMaster = Nothing
         Dim userMsg As String = String.Empty
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+            If OpenConnection(conn, sTitle) Then
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetSageUnitMasterInfoListByUnitID(conn, UnitID, userMsg, retval.SageUnitMasterList) Then
+                    If Not GetSageUnitMasters(conn, UnitID, userMsg, retval.SageUnitMasterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get mapping data.")
                         GoTo _ReturnRetval
                     End If
@@ -135,11 +129,11 @@ _ReturnRetval:
         Dim stnInfo As StationMaster = Nothing
         Dim isSuccess As Boolean = True
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
+            If OpenConnection(conn, sTitle) Then
                 Dim SqlCmd As SqlCommand = conn.CreateCommand
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     Dim tkTrans As SqlTransaction = conn.BeginTransaction(Reflection.MethodInfo.GetCurrentMethod.Name)
@@ -153,7 +147,7 @@ _ReturnRetval:
                     If isSuccess Then
                         retval.ClearError()
                         LogMsg(LogLevel.DEBUG_, "Inserting data.")
-                        isSuccess = InsertProductionRunMaster(SqlCmd, pProductionRunMaster, retval.ErrMsg)
+                        isSuccess = SaveProductionRun(SqlCmd, pProductionRunMaster, retval.ErrMsg)
                     End If
 
                     If isSuccess Then
@@ -216,11 +210,11 @@ _ReturnRetval:
         Dim stnInfo As StationMaster = Nothing
         Dim isSuccess As Boolean = True
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
+            If OpenConnection(conn, sTitle) Then
                 Dim SqlCmd As SqlCommand = conn.CreateCommand
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     Dim tkTrans As SqlTransaction = conn.BeginTransaction(Reflection.MethodInfo.GetCurrentMethod.Name)
@@ -231,7 +225,7 @@ _ReturnRetval:
                     If isSuccess Then
                         retval.ClearError()
                         LogMsg(LogLevel.DEBUG_, "Inserting data.")
-                        isSuccess = UpdateProductionRunMaster(SqlCmd, pProductionRunMaster, retval.ErrMsg)
+                        isSuccess = CreateProdRunMasterUpdate(SqlCmd, pProductionRunMaster, retval.ErrMsg)
                     End If
 
                     If isSuccess Then
@@ -289,13 +283,13 @@ _ReturnRetval:
         Dim userMsg As String = String.Empty
         Dim productionRunInfo As ProductionRunMaster = Nothing
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+            If OpenConnection(conn, sTitle) Then
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetProductionRunMasterInfoByMachineCenterAndMachineID(conn, MachineCenter, MachineID, userMsg, productionRunInfo) Then
+                    If Not GetProdRunMaster(conn, MachineCenter, MachineID, userMsg, productionRunInfo) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get ProductionRunMaster data.")
                         GoTo _ReturnRetval
                     End If
@@ -339,13 +333,13 @@ _ReturnRetval:
         Dim stnInfo As StationMaster = Nothing
         Dim userMsg As String = String.Empty
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+            If OpenConnection(conn, sTitle) Then
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetMachineCenterInfoListByMachineCenter(conn, MachineCenter, userMsg, retval.MachineCenterList) Then
+                    If Not GetMachineCenterReqNew(conn, MachineCenter, userMsg, retval.MachineCenterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get MachineCenterInfo data.")
                         GoTo _ReturnRetval
                     End If
@@ -386,13 +380,13 @@ _ReturnRetval:
         Dim stnInfo As StationMaster = Nothing
         Dim userMsg As String = String.Empty
 
-        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.GetConnString)
+        Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
-            If PendSqlLogin(conn, sTitle) Then
-                stnInfo = IsAuthTokenValid(conn, AuthToken)
+            If OpenConnection(conn, sTitle) Then
+                stnInfo = FindStationBy(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetMachineCenterInfoListAll(conn, userMsg, retval.MachineCenterList) Then
+                    If Not GetTableSetupMasterReqAll(conn, userMsg, retval.MachineCenterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get MachineCenterInfo data.")
                         GoTo _ReturnRetval
                     End If
@@ -424,4 +418,4 @@ _ReturnRetval:
         Return InternalTableMaster_Insert(AuthToken, pTableMaster)
     End Function
 
-End Class 'GalriTecCoreService
+End Class 'WoodTRACKCoreService

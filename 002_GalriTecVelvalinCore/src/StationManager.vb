@@ -349,14 +349,14 @@ Public Class StationManager
       Status = False
 
       ' Initialize the service
-      Status = WoodTRACKCoreService.InitService()
+      Status = WoodTRACKCoreService.ExecuteMaintenanceQuery()
       ' The station list is read only after InitService reports success. Otherwise Status stays
       ' False and initialization is retried.
       If Status Then
 
         ' Initialize the list
         Dim StnList As List(Of StationMaster) = Nothing
-        WoodTRACKCoreService.GetCurrentStationList(StnList)
+        WoodTRACKCoreService.LoadStationList(StnList)
         ' An empty station list counts as a failure, so the manager keeps retrying every 10 s
         ' until at least one station is defined.
         If StnList.Count > 0 Then
@@ -417,7 +417,7 @@ Public Class StationManager
 
         ' Initialize the list
         Dim StnList As List(Of StationMaster) = Nothing
-        WoodTRACKCoreService.GetCurrentStationList(StnList)
+        WoodTRACKCoreService.LoadStationList(StnList)
 
         ' Since we create and initialize our station info class when StnService.exe reads the stations 
         ' definition file, if the user adds or removes stations from the file and that file is rewritten, 
@@ -733,7 +733,7 @@ Public Class StationManager
           If StnInfo.IsOnLine Then
             If StnInfo.LastTxTime.CompareTo(LastIdleCheck) <= 0 Then
               ' We found an online station whose last tx was more than the idle time ago, mark it offline
-              WoodTRACKCoreService.MarkStationOffLine(StnInfo.StnMaster)
+              WoodTRACKCoreService.IsAuthorizedStation(StnInfo.StnMaster)
               ' The offline status is built on a copy. OnStationStatusUpdate compares the stored
               ' status with the new one, and changing StnStatus in place would leave no difference
               ' to report.

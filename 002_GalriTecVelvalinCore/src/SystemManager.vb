@@ -73,11 +73,11 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
             AppLogger.LogMsgUncond(LogLevel.Debug, "SystemManager.InitManager: InitManager Starting Up.")
 
             'set event handlers for db state change
-            AddHandler GalriTecCoreService.DBConnectionStateChange, AddressOf DBConnectionStateChanged
+            AddHandler WoodTRACKCoreService.DatabaseConnectionStateChanged, AddressOf DBConnectionStateChanged
 
             'start wcf driver because we need it for initialization
             AppLogger.LogMsgUncond(LogLevel.Debug, "SystemManager.InitManager: Starting GalriTec.Velvalin.Core.")
-            GalriTecCoreService.StartWCFDriver(GlobalFunctions.GetDriverConfig())
+            WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
 
             ' set up the station manager which will handle all readers
             mStnMgr = New StationManager ' start up the station manager in uninitialized 
@@ -140,7 +140,7 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
             Select Case status.ServiceName
                 Case Settings.ServiceNameGalriTecCore
                     ' Every query calls StartWCFDriver, and CBool of its result becomes IsOpen.
-                    status.IsOpen = CBool(GalriTecCoreService.StartWCFDriver(GlobalFunctions.GetDriverConfig()))
+                    status.IsOpen = CBool(WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString()))
                     ' State is only raised to Open here; a false result leaves the earlier state
                     ' as it was.
                     If status.IsOpen Then
@@ -149,7 +149,7 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
                     fDBSvcStatus.SetState(status.IsOpen, status.ErrMsg)
                     Continue For
                 Case Settings.ServiceNameWCFDriver
-                    status.IsOpen = CBool(GalriTecCoreService.StartWCFDriver(GlobalFunctions.GetDriverConfig()))
+                    status.IsOpen = CBool(WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString()))
                     If status.IsOpen Then
                         status.state = ServiceStatus.ServiceState.Open
                     End If
@@ -168,7 +168,7 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     ''' </summary>
     Protected Sub ShutdownManager()
         AppLogger.LogMsgUncond(LogLevel.Debug, "SystemManager.ShutdownManager: ShutdownManager Starting Shutdown.")
-        RemoveHandler GalriTecCoreService.DBConnectionStateChange, AddressOf DBConnectionStateChanged
+        RemoveHandler WoodTRACKCoreService.DatabaseConnectionStateChanged, AddressOf DBConnectionStateChanged
         RemoveHandler mStnMgr.StationChanged, AddressOf mStnMgr_StationChanged
         mStnMgr.Shutdown()
         mStnMgr.WaitForShutdown(-1)

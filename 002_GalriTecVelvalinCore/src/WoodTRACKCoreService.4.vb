@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.ServiceModel
 Imports RenleTro.Logger
 Imports RenleTro.Data
-Imports RenleTro.Evermark.Core
+Imports RenleTro.Velvalin.Core
 
 Partial Public Class WoodTRACKCoreService
 
@@ -46,6 +46,29 @@ Partial Public Class WoodTRACKCoreService
             success = False
             errorMessage = ex.Message
             AppLogger.LogMsg(LogLevel.Critical, "failed to add table master to the database: {0}", ex.Message)
+        End Try
+        Return success
+    End Function
+
+    ''' <summary>
+    ''' Rewrites the lookup row with the item's record id on the caller's command, which may be
+    ''' reused, so the parameters are cleared first. Any positive row count counts as success.
+    ''' </summary>
+    Friend Shared Function UpdateTableMaster(cmd As SqlClient.SqlCommand, item As TableMaster, ByRef errorMessage As String) As Boolean
+        Dim success As Boolean = False
+        Try
+            cmd.Parameters.Clear()
+            cmd.CommandText = "UPDATE TABLE_MASTER SET [TM_TABLE_NAME] = @TableName, [TM_TABLE_ENTRY] = @TableEntry, [TM_DESC] = @Description, [TM_STATUS] = @Status, [TM_TIMESTAMP] = @TimeStamp WHERE [TM_RECORD_ID] = @Id;"
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Id", item.RecordId))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@TableName", item.TableName, 50, True))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@TableEntry", item.TableEntry, 50, True))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Description", item.Description, 150, True))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Status", item.Status, 10, True))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@TimeStamp", item.TimeStamp, False))
+            success = cmd.ExecuteNonQuery() > 0
+        Catch ex As Exception
+            errorMessage = ex.Message
+            AppLogger.LogMsg(LogLevel.Critical, "failed to update table master in the database: {0}", ex.Message)
         End Try
         Return success
     End Function
@@ -339,12 +362,12 @@ Partial Public Class WoodTRACKCoreService
     Friend Shared Function IsAuthorizedStation(aStation As StationMaster) As Boolean
         Dim result As Boolean = False
         Try
-            Using en As New SqlConnection(GlobalFunctions.GetConnString())
+            Using en As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
                 'open the connection for this session
                 Dim dummy As String = String.Empty
                 ' The error text from TryOpenConnection is discarded. A failed open simply leaves
                 ' the result False.
-                If TryOpenConnection(en, dummy) Then
+                If OpenConnection(en, dummy) Then
                     ' True only when the connection opened and exactly one station row was
                     ' updated.
                     result = UpdateStationTokens(en, aStation)

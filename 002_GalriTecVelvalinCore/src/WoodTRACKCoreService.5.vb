@@ -27,19 +27,28 @@ Partial Public Class WoodTRACKCoreService
 #End Region
 
 
-  Private Shared mCoreServiceEvents As List(Of ICoreServiceEvents)
+  Private Shared mCoreServiceEvents As New List(Of ICoreServiceEvents)
 
-  Private Shared mWoodTRACKDbStatus As ServiceStatus
+  Private Shared mWoodTRACKDbStatus As New ServiceStatus(Settings.ServiceNameGalriTecCore, False, "")
 
-  Private Shared mCustomerDbStatus As ServiceStatus
+  Private Shared mCustomerDbStatus As New ServiceStatus(Settings.ServiceNameWCFDriver, False, "")
+
+  Private Const CSSTR_UNHANDLED As String = "The request was not handled."
+  Private Const CSSTR_AUTHUSER As String = "The station's authentication token is not valid."
+  Private Const CSSTR_DBCONNFAILED As String = "Unable to open a connection to the data store."
+
+  ''' <summary>The name of the calling method, for the timing logs.</summary>
+  Friend Shared Function GetMethodName(<Runtime.CompilerServices.CallerMemberName> Optional name As String = "") As String
+    Return name
+  End Function
 
 
   Friend Shared Function ExecuteMaintenanceQuery() As Boolean
     Dim result As Boolean = False
     Try
-      Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+      Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
         If OpenConnection(conn) Then
-          Using cmd As New SqlCommand("", conn)
+          Using cmd As New SqlCommand("SELECT COUNT(*) FROM [KDM_MODU_MASTER]", conn)
             ' Only a command that completes without an exception sets True.
             cmd.ExecuteNonQuery()
             result = True
@@ -51,7 +60,7 @@ Partial Public Class WoodTRACKCoreService
       End Using
     Catch ex As Exception
       ' Logged as Fatal, unlike the Error level used by the station methods.
-      AppLogger.LogMsg(LogLevel.Fatal, "", ex)
+      AppLogger.LogMsg(LogLevel.Fatal, "Maintenance query failed: {0}", ex)
       result = False
     End Try
     Return result
@@ -62,22 +71,22 @@ Partial Public Class WoodTRACKCoreService
     ' The list is replaced up front, so callers never get Nothing back. If a read fails partway,
     ' the list keeps the rows read so far while the result is False.
     stations = New List(Of StationMaster)
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If OpenConnection(conn) Then
         Try
-          Using cmd As New SqlCommand("", conn)
+          Using cmd As New SqlCommand("SELECT [KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP], [KDM_LKEY] FROM [KDM_MODU_MASTER] ORDER BY [KDM_STATION]", conn)
             Using reader As SqlDataReader = cmd.ExecuteReader()
               While reader.Read()
                 Dim stn As New StationMaster
-                stn.Name = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
-                stn.StationType = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
-                stn.Description = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
-                stn.CreationDate = SqlConnectionManager.GetDateValue(reader(""), DateTime.MinValue)
-                stn.ActivationKey = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
-                stn.IPAddress = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
-                stn.AuthToken = SqlConnectionManager.GetStringValue(reader(""), Nothing, True)
-                stn.AuthTimestamp = SqlConnectionManager.GetDateValue(reader(""), DateTime.MinValue)
-                stn.LicenseKey = SqlConnectionManager.GetStringValue(reader(""), Nothing, False)
+                stn.Name = SqlConnectionManager.GetStringValue(reader("KDM_STATION"), Nothing, False)
+                stn.StationType = SqlConnectionManager.GetStringValue(reader("KDM_LOC_TYPE"), Nothing, False)
+                stn.Description = SqlConnectionManager.GetStringValue(reader("KDM_DESC"), Nothing, False)
+                stn.CreationDate = SqlConnectionManager.GetDateValue(reader("KDM_CR_DATE"), DateTime.MinValue)
+                stn.ActivationKey = SqlConnectionManager.GetStringValue(reader("KDM_AKEY"), Nothing, False)
+                stn.IPAddress = SqlConnectionManager.GetStringValue(reader("KDM_IPADDR"), Nothing, False)
+                stn.AuthToken = SqlConnectionManager.GetStringValue(reader("KDM_AUTH_TOKEN"), Nothing, True)
+                stn.AuthTimestamp = SqlConnectionManager.GetDateValue(reader("KDM_TIMESTAMP"), DateTime.MinValue)
+                stn.LicenseKey = SqlConnectionManager.GetStringValue(reader("KDM_LKEY"), Nothing, False)
                 stations.Add(stn)
               End While
               ' Set only after every row has been read, so a partial read reports failure.
@@ -86,11 +95,11 @@ Partial Public Class WoodTRACKCoreService
           End Using
         Catch ex As Exception
           result = False
-          AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+          AppLogger.LogMsg(LogLevel.Error, "Loading the station list failed: {0}", ex.Message)
         End Try
       End If
       ' The count is logged even when the open or the read failed.
-      AppLogger.LogMsg(LogLevel.Debug, "", stations.Count.ToString)
+      AppLogger.LogMsg(LogLevel.Debug, "{0} stations loaded", stations.Count.ToString)
       If conn.State = ConnectionState.Open Then
         conn.Close()
       End If
@@ -100,23 +109,23 @@ Partial Public Class WoodTRACKCoreService
 
   Friend Shared Function UpdateStationMaster(ByVal stn As StationMaster) As Boolean
     Dim result As Boolean = False
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If OpenConnection(conn) Then
         Try
           Using cmd As SqlCommand = conn.CreateCommand()
-            cmd.CommandText = ""
-            cmd.Parameters.AddWithValue("", stn.StationType)
-            cmd.Parameters.AddWithValue("", stn.Description)
-            cmd.Parameters.AddWithValue("", stn.ActivationKey)
-            cmd.Parameters.AddWithValue("", stn.LicenseKey)
-            cmd.Parameters.AddWithValue("", stn.Name)
+            cmd.CommandText = "UPDATE [KDM_MODU_MASTER] SET [KDM_LOC_TYPE]=@Type, [KDM_DESC]=@Description, [KDM_AKEY]=@Key, [KDM_LKEY]=@LicenseKey WHERE [KDM_STATION]=@Station"
+            cmd.Parameters.AddWithValue("@Type", stn.StationType)
+            cmd.Parameters.AddWithValue("@Description", stn.Description)
+            cmd.Parameters.AddWithValue("@Key", stn.ActivationKey)
+            cmd.Parameters.AddWithValue("@LicenseKey", stn.LicenseKey)
+            cmd.Parameters.AddWithValue("@Station", stn.Name)
             ' Only exactly one affected row counts as success; no row with this name, or
             ' several, returns False.
             result = cmd.ExecuteNonQuery() = 1
           End Using
         Catch ex As Exception
           result = False
-          AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+          AppLogger.LogMsg(LogLevel.Error, "Updating a station failed: {0}", ex.Message)
         End Try
       End If
       If conn.State = ConnectionState.Open Then
@@ -127,23 +136,23 @@ Partial Public Class WoodTRACKCoreService
   End Function
 
   Friend Shared Function InsertStationMaster(ByVal stn As StationMaster) As Boolean
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If OpenConnection(conn) Then
         Try
-          Using cmd As New SqlCommand("", conn)
-            cmd.Parameters.AddWithValue("", stn.Name)
-            cmd.Parameters.AddWithValue("", stn.StationType)
-            cmd.Parameters.AddWithValue("", stn.Description)
+          Using cmd As New SqlCommand("INSERT INTO [KDM_MODU_MASTER] ([KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_LKEY]) VALUES (@Station, @Type, @Description, @CrDate, @Key, @LicenseKey)", conn)
+            cmd.Parameters.AddWithValue("@Station", stn.Name)
+            cmd.Parameters.AddWithValue("@Type", stn.StationType)
+            cmd.Parameters.AddWithValue("@Description", stn.Description)
             ' The creation date comes from this server's local clock, not from stn.CreationDate.
-            cmd.Parameters.AddWithValue("", DateTime.Now)
-            cmd.Parameters.AddWithValue("", stn.ActivationKey)
-            cmd.Parameters.AddWithValue("", stn.LicenseKey)
+            cmd.Parameters.AddWithValue("@CrDate", DateTime.Now)
+            cmd.Parameters.AddWithValue("@Key", stn.ActivationKey)
+            cmd.Parameters.AddWithValue("@LicenseKey", stn.LicenseKey)
             ' Returning inside the Using blocks still disposes the connection. The Close below
             ' runs only when the open or the command failed.
             Return cmd.ExecuteNonQuery() = 1
           End Using
         Catch ex As Exception
-          AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+          AppLogger.LogMsg(LogLevel.Error, "Adding a station failed: {0}", ex.Message)
         End Try
       End If
       If conn.State = ConnectionState.Open Then
@@ -154,16 +163,16 @@ Partial Public Class WoodTRACKCoreService
   End Function
 
   Friend Shared Function DeleteStationMaster(ByVal stationName As String) As Boolean
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If OpenConnection(conn) Then
         Try
-          Using cmd As New SqlCommand("", conn)
-            cmd.Parameters.Add(New SqlParameter("", stationName))
+          Using cmd As New SqlCommand("DELETE FROM [KDM_MODU_MASTER] WHERE [KDM_STATION]=@Station", conn)
+            cmd.Parameters.Add(New SqlParameter("@Station", stationName))
             ' True only when exactly one row was removed.
             Return cmd.ExecuteNonQuery() = 1
           End Using
         Catch ex As Exception
-          AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+          AppLogger.LogMsg(LogLevel.Error, "Deleting a station failed: {0}", ex.Message)
         End Try
       End If
       If conn.State = ConnectionState.Open Then
@@ -182,7 +191,7 @@ Partial Public Class WoodTRACKCoreService
     ' The password is stripped before the connection string reaches the log.
     Dim logBuilder As New SqlConnectionStringBuilder(connectionString)
     logBuilder.Remove("Password")
-    AppLogger.LogMsg(LogLevel.Debug, "", logBuilder.ConnectionString, result.ToString)
+    AppLogger.LogMsg(LogLevel.Debug, "Connection test of {0}: {1}", logBuilder.ConnectionString, result.ToString)
     ' The Boolean is returned boxed as Object.
     Return result
   End Function
@@ -194,7 +203,7 @@ Partial Public Class WoodTRACKCoreService
   Private Shared Sub UpdateServiceStatus(ByVal status As ServiceStatus, ByVal isOpen As Boolean, ByVal errMsg As String)
     status.ErrMsg = errMsg
     ' This is logged before IsOpen is assigned, so it records the state prior to this attempt.
-    AppLogger.LogMsg(LogLevel.Debug, "", status.ServiceName, status.state.ToString, status.IsOpen.ToString)
+    AppLogger.LogMsg(LogLevel.Debug, "{0} [ {1} ] IsOpen=[ {2} ]", status.ServiceName, status.state.ToString, status.IsOpen.ToString)
     If status.IsOpen <> isOpen Then
       status.IsOpen = isOpen
       RaiseEvent DatabaseConnectionStateChanged(status)
@@ -214,14 +223,14 @@ Partial Public Class WoodTRACKCoreService
     Catch ex As Exception
       result = False
       errMsg = ex.Message
-      AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+      AppLogger.LogMsg(LogLevel.Error, "Opening the database failed: {0}", ex.Message)
     End Try
     ' The status is updated on success as well, so a later good open flips a database back to
     ' reachable and clears its stored error text.
     Select Case conn.Database
-      Case App.Configuration.SQLWoodTRACKDataSource
+      Case App.Configuration.SQLWoodTRACKInitialCatalog
         UpdateServiceStatus(mWoodTRACKDbStatus, result, errMsg)
-      Case App.Configuration.SQLCustomerDataSource
+      Case App.Configuration.SQLCustomerInitialCatalog
         UpdateServiceStatus(mCustomerDbStatus, result, errMsg)
     End Select
     Return result
@@ -378,10 +387,10 @@ Public Class WoodTRACKCoreUIService
 
   Public Function TableMaster_Insert(ByVal pTableMaster As TableMaster) As Boolean Implements ICoreUIService.TableMaster_Insert
     Dim errMsg As String = String.Empty
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If WoodTRACKCoreService.OpenConnection(conn) Then
         ' The error text is discarded; callers see only True or False.
-        Return WoodTRACKCoreService.InsertTableMaster(conn.CreateCommand(), pTableMaster, errMsg)
+        Return WoodTRACKCoreService.AddTableMaster(conn.CreateCommand(), pTableMaster, errMsg)
       End If
       ' Reached only when the open failed.
       conn.Close()
@@ -391,7 +400,7 @@ Public Class WoodTRACKCoreUIService
 
   Public Function TableMaster_Update(ByVal pTableMaster As TableMaster) As Boolean Implements ICoreUIService.TableMaster_Update
     Dim errMsg As String = String.Empty
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If WoodTRACKCoreService.OpenConnection(conn) Then
         Return WoodTRACKCoreService.UpdateTableMaster(conn.CreateCommand(), pTableMaster, errMsg)
       End If
@@ -403,11 +412,11 @@ Public Class WoodTRACKCoreUIService
   Public Function TableMaster_GetByRecordId(ByVal RecId As Integer) As List(Of TableMaster) Implements ICoreUIService.TableMaster_GetByRecordId
     Dim errMsg As String = String.Empty
     Dim tables As New List(Of TableMaster)
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If WoodTRACKCoreService.OpenConnection(conn) Then
         ' On any failure the list stays empty, which looks the same to the caller as finding no
         ' rows.
-        WoodTRACKCoreService.GetTableMasterByRecordId(conn, RecId, errMsg, tables)
+        WoodTRACKCoreService.GetTableMasters(conn, RecId, errMsg, tables)
       End If
     End Using
     Return tables
@@ -416,9 +425,9 @@ Public Class WoodTRACKCoreUIService
   Public Function TableMaster_GetByTableName(ByVal TblName As String) As List(Of TableMaster) Implements ICoreUIService.TableMaster_GetByTableName
     Dim errMsg As String = String.Empty
     Dim tables As New List(Of TableMaster)
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If WoodTRACKCoreService.OpenConnection(conn) Then
-        WoodTRACKCoreService.GetTableMasterByTableName(conn, TblName, errMsg, tables)
+        WoodTRACKCoreService.GetTableMasterByName(conn, TblName, errMsg, tables)
       End If
     End Using
     Return tables
@@ -427,9 +436,9 @@ Public Class WoodTRACKCoreUIService
   Public Function TableMaster_GetAll() As List(Of TableMaster) Implements ICoreUIService.TableMaster_GetAll
     Dim errMsg As String = String.Empty
     Dim tables As New List(Of TableMaster)
-    Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+    Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
       If WoodTRACKCoreService.OpenConnection(conn) Then
-        WoodTRACKCoreService.GetAllTableMasters(conn, errMsg, tables)
+        WoodTRACKCoreService.GetTableMasters(conn, errMsg, tables)
       End If
     End Using
     Return tables

@@ -1,7 +1,7 @@
 Imports LogicNP.CryptoLicensing
 Imports System.ServiceModel
 Imports System.Security.Cryptography
-Imports RenleTro.Evermark.Core
+Imports RenleTro.Velvalin.Core
 Imports RenleTro.Logger
 Imports System.ServiceProcess
 Imports RenleTro.Evermark.Core.EvermarkMetadata
@@ -54,11 +54,11 @@ Partial Public Class WoodTRACKCoreService
 #End Region
 
     Public Sub Subscribe() Implements ICoreService.Subscribe
-        AddSubscriber(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
+        AddCoreServiceEvents(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
     End Sub
 
     Public Sub Unsubscribe() Implements ICoreService.Unsubscribe
-        RemoveSubscriber(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
+        RemoveCoreServiceEvents(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
     End Sub
 
     Public Function GetVersion() As String Implements ICoreService.GetVersion
@@ -71,13 +71,13 @@ Partial Public Class WoodTRACKCoreService
 
     Friend Shared Function InternalStationAuth(ActivationKey As String) As CoreAuthResponse
         Dim timer As Stopwatch = Stopwatch.StartNew()
-        Dim ClientIP = GetClientIPAddress()
+        Dim ClientIP = GetClientAddress()
 
         Dim rtn As New CoreAuthResponse(ErrorCode.UnknownError, "")
-        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.GetDBConnString())
-            If OpenDBConnection(dbConn) Then
+        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
+            If OpenConnection(dbConn) Then
 
-                Dim Station As StationMaster = GetStationByActivationKey(dbConn, ActivationKey)
+                Dim Station As StationMaster = GetStationBy(dbConn, ActivationKey)
                 If Station.IsError Then
                     If Station.ErrCode = ErrorCode.NoRecordFound Then
                         rtn.SetError(ErrorCode.StationNotAuthorized, "Cannot authenticate workstation.  Activation Key Not Found.")
@@ -101,7 +101,7 @@ Partial Public Class WoodTRACKCoreService
                             Station.IPAddress = ClientIP
                             Station.AuthToken = rtn.AuthToken
 
-                            If Not UpdateStationAuth(dbConn, Station) Then
+                            If Not CommitStationWith(dbConn, Station) Then
                                 rtn.SetError(ErrorCode.TXDBError, "")
                             End If
                         Else
@@ -126,21 +126,21 @@ Partial Public Class WoodTRACKCoreService
 
 #Region "Transaction Log"
 
-    Public Function TicketLog_Insert(AuthToken As String, pTicketLog As EvermarkLabel) As CoreResponse Implements ICoreService.TicketLog_Insert
+    Public Function TicketLog_Insert(AuthToken As String, pTicketLog As VelvalinLabel) As CoreResponse Implements ICoreService.TicketLog_Insert
         Return InternalTicketLog_Insert(AuthToken, pTicketLog)
     End Function
 
-    Public Shared Function InternalTicketLog_Insert(AuthToken As String, pTicketLog As EvermarkLabel) As CoreResponse
+    Public Shared Function InternalTicketLog_Insert(AuthToken As String, pTicketLog As VelvalinLabel) As CoreResponse
         Dim timer As Stopwatch = Stopwatch.StartNew()
-        Dim ClientIP = GetClientIPAddress()
+        Dim ClientIP = GetClientAddress()
         Dim rtn As New CoreResponse(ErrorCode.UnknownError, "")
         Dim StationAuth As StationMaster = Nothing
         Dim ok As Boolean = True
 
-        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.GetDBConnString())
+        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
 
-            If OpenDBConnection(dbConn) Then
-                StationAuth = GetStationByToken(dbConn, AuthToken)
+            If OpenConnection(dbConn) Then
+                StationAuth = FindStationBy(dbConn, AuthToken)
 
                 If Not StationAuth Is Nothing Then
 
@@ -155,7 +155,7 @@ Partial Public Class WoodTRACKCoreService
 
                         rtn.ClearError()
                         AppLogger.LogMsg(LogLevel.Debug, "Running TicketLog Insert for Client {0} - {1}")
-                        ok = WoodTRACKInsert_TicketLog(command, pTicketLog, rtn.ErrMsg)
+                        ok = InsertNewVelvalinLabel(command, pTicketLog, rtn.ErrMsg)
 
                         If ok Then
                             Try
@@ -193,7 +193,7 @@ Partial Public Class WoodTRACKCoreService
                         rtn.ClearError()
                         AppLogger.LogMsg(LogLevel.Debug, "Running addTicketLogLineItem Insert for Client {0} - {1}")
 
-                        ok = WoodTRACKInsert_TicketLogLineItem(command, ticket, rtn.ErrMsg)
+                        ok = InsertNewFinishedGoodDetails(command, ticket, rtn.ErrMsg)
 
                         If ok Then
                             Try
@@ -228,20 +228,20 @@ Partial Public Class WoodTRACKCoreService
         Return rtn
     End Function
 
-    Public Function TicketLogRecord_Insert(AuthToken As String, pTicketLog As EvermarkLabel) As CoreResponse Implements ICoreService.TicketLogRecord_Insert
+    Public Function TicketLogRecord_Insert(AuthToken As String, pTicketLog As VelvalinLabel) As CoreResponse Implements ICoreService.TicketLogRecord_Insert
 
         Return InternalTicketLogRecord_Insert(AuthToken, pTicketLog)
     End Function
-    Public Shared Function InternalTicketLogRecord_Insert(AuthToken As String, pTicketLog As EvermarkLabel) As CoreResponse
+    Public Shared Function InternalTicketLogRecord_Insert(AuthToken As String, pTicketLog As VelvalinLabel) As CoreResponse
         Dim timer As Stopwatch = Stopwatch.StartNew()
-        Dim ClientIP = GetClientIPAddress()
+        Dim ClientIP = GetClientAddress()
         Dim rtn As New CoreResponse(ErrorCode.UnknownError, "")
         Dim StationAuth As StationMaster = Nothing
 
-        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.GetDBConnString())
+        Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
 
-            If OpenDBConnection(dbConn) Then
-                StationAuth = GetStationByToken(dbConn, AuthToken)
+            If OpenConnection(dbConn) Then
+                StationAuth = FindStationBy(dbConn, AuthToken)
 
                 If Not StationAuth Is Nothing Then
 
@@ -256,7 +256,7 @@ Partial Public Class WoodTRACKCoreService
 
                         rtn.ClearError()
                         AppLogger.LogMsg(LogLevel.Debug, "Running TicketLogRecord Insert for Client {0} - {1}")
-                        If WoodTRACKTicketLogInsert_TicketLogRecord(command, pTicketLog, rtn.ErrMsg) Then
+                        If InsertNewEvermarkLabelForStation(command, pTicketLog, rtn.ErrMsg) Then
                             Try
                                 trans.Commit()
                                 rtn.ClearError()

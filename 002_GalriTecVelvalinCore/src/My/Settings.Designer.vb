@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("GalriTec_Evermark")>  _
+        Public ReadOnly Property ServiceNameGalriTecCore() As String
+            Get
+                Return CType(Me("ServiceNameGalriTecCore"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("GalriTec_CustomerDataBase")>  _
+        Public ReadOnly Property ServiceNameWCFDriver() As String
+            Get
+                Return CType(Me("ServiceNameWCFDriver"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -43,5 +43,137 @@ Namespace My.Resources
                 resourceCulture = value
             End Set
         End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_InsertIntoVelvalinLabel() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_InsertIntoVelvalinLabel", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_InsertIntoFinishedGoodDetails() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_InsertIntoFinishedGoodDetails", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_SelectVelvalinLabelById() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_SelectVelvalinLabelById", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_SelectVelvalinFGDetailsById() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_SelectVelvalinFGDetailsById", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property GetExistingForkliftLocation() As String
+            Get
+                Return ResourceManager.GetString("GetExistingForkliftLocation", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property GetICList() As String
+            Get
+                Return ResourceManager.GetString("GetICList", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_InsertIntoUnitMaster() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_InsertIntoUnitMaster", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Sql_WoodTrack_UpdateUnitMaster() As String
+            Get
+                Return ResourceManager.GetString("Sql_WoodTrack_UpdateUnitMaster", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewVelvalinLabel() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewVelvalinLabel", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewVelvalinLabelReturn() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewVelvalinLabelReturn", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewVelvalinLabelError() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewVelvalinLabelError", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewFinishedGoodDetails() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewFinishedGoodDetails", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewFinishedGoodDetailsReturn() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewFinishedGoodDetailsReturn", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property WoodTrack_InsertNewFinishedGoodDetailsError() As String
+            Get
+                Return ResourceManager.GetString("WoodTrack_InsertNewFinishedGoodDetailsError", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property GetExistingForkliftLocationError() As String
+            Get
+                Return ResourceManager.GetString("GetExistingForkliftLocationError", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property GetICWithNoProductSizeError() As String
+            Get
+                Return ResourceManager.GetString("GetICWithNoProductSizeError", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property InsertNewUnitMaster() As String
+            Get
+                Return ResourceManager.GetString("InsertNewUnitMaster", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property InsertNewUnitMasterReturn() As String
+            Get
+                Return ResourceManager.GetString("InsertNewUnitMasterReturn", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property InsertNewUnitMasterError() As String
+            Get
+                Return ResourceManager.GetString("InsertNewUnitMasterError", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property UpdateUnitMaster() As String
+            Get
+                Return ResourceManager.GetString("UpdateUnitMaster", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property UpdateUnitMasterReturn() As String
+            Get
+                Return ResourceManager.GetString("UpdateUnitMasterReturn", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property UpdateUnitMasterError() As String
+            Get
+                Return ResourceManager.GetString("UpdateUnitMasterError", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace
