@@ -102,7 +102,7 @@ Public Class DBPurgeManager
         Using conn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             For Each entry In purgeTables
                 ' With 180 days, the cutoff is now minus 180 days in batches of 1000.
-                PurgeTable(conn, entry.Key, 1000, Now.AddDays(-entry.Value))
+                PurgeTable(conn, DeleteSqlCmd, 1000, Now.AddDays(-entry.Value))
             Next
         End Using
 

@@ -29,10 +29,15 @@ Public Class SvcMain
   ' Protected Attributes
 
   Protected mSysMgr As SystemManager
+  Protected mPurgeMgr As DBPurgeManager
   Protected mCoreHost As System.ServiceModel.ServiceHost    ' WoodTRACKCoreService
   Protected mCoreUIHost As System.ServiceModel.ServiceHost  ' WoodTRACKCoreUIService
 
   Private components As System.ComponentModel.IContainer
+
+  Public Sub New()
+    InitializeComponent()
+  End Sub
 
   '*************************************************************************************************
   ' OnStart()
@@ -82,7 +87,7 @@ Public Class SvcMain
       mCoreHost.Description.Behaviors.Add(New ServiceDiscoveryBehavior())
       ' Only the core host is made discoverable. The behaviour answers UDP multicast probes on the
       ' standard discovery endpoint, and the UI host is not advertised.
-      mCoreHost.AddServiceEndpoint(New UdpDiscoveryEndpoint())
+      mCoreHost.Description.Endpoints.Add(New UdpDiscoveryEndpoint())
 
       ' The station manager starts only after both hosts open. If either Open throws, mSysMgr is
       ' never created.
@@ -92,6 +97,10 @@ Public Class SvcMain
       ' Kickoff the system manager monitoring thread
       mSysMgr = New SystemManager
       mSysMgr.Start()
+
+      ' Kickoff the database purge thread
+      mPurgeMgr = New DBPurgeManager
+      mPurgeMgr.Start()
 
     Catch ex As Exception
       AppLogger.LogMsgUncond(LogLevel.Warning, "Service OnStart exec error. Msg={0}", ex.Message)
@@ -124,7 +133,7 @@ Public Class SvcMain
     mCoreUIHost.Close()
 
     ' Shutdown all the threads with a 5 second timeout
-    ThreadManager.ShutdownThreads(5000, mSysMgr)
+    ThreadManager.ShutdownThreads(5000, mSysMgr, mPurgeMgr)
 
   End Sub
 

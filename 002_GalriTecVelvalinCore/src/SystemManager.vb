@@ -32,7 +32,7 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     Private fEventQueue As BlockingQueue(Of SysEvent)
 
     Private Shared fDBSvcStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameGalriTecCore, False, "")
-    Private Shared fWCFDriverStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameGalriTecCore, False, "")
+    Private Shared fWCFDriverStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameWCFDriver, False, "")
 
     Public Delegate Sub StateChangedDelegate(ByVal SysMgr As SystemManager, ByVal OldState As RunState, ByVal NewState As RunState)
     Public Event StateChanged As StateChangedDelegate

@@ -210,9 +210,9 @@ Partial Public Class WoodTRACKCoreService
             ' it first stops parameters from an earlier call leaking into this one.
             cmd.Parameters.Clear()
 
-            ' Only the procedure name is set here. CommandType is left as the caller set it, and
-            ' these named parameters are only bound when it is StoredProcedure.
+            ' The procedure is called by name, with the named parameters below.
             cmd.CommandText = "[dbo].[SaveProductionRun]"
+            cmd.CommandType = CommandType.StoredProcedure
 
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@prodRun", productionRun.ProdRun, 50, True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@machineID", productionRun.MachineID, 100, True))

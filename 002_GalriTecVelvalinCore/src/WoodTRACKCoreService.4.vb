@@ -228,8 +228,7 @@ Partial Public Class WoodTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Despite the parameter name, this matches on KDM_STATION, the station name, and not on the
-    ''' activation key.
+    ''' Looks a workstation up by its authentication token (KDM_AUTH_TOKEN).
     ''' </summary>
     Private Shared Function FindStationBy(en As SqlConnection, aKey As String) As StationMaster
         ' This preset code and message are returned unchanged when an exception is thrown, because
@@ -237,7 +236,7 @@ Partial Public Class WoodTRACKCoreService
         Dim station As StationMaster = New StationMaster(ErrorCode.NOT_HANDLED_EXCEPTION, "reached end of function without result")
         Try
             Using cmd As SqlCommand = en.CreateCommand
-                cmd.CommandText = "SELECT [KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC] AS [TM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP], [KDM_LKEY] FROM [KDM_MODU_MASTER] WHERE ([KDM_STATION] = @Token)"
+                cmd.CommandText = "SELECT [KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC] AS [TM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP], [KDM_LKEY] FROM [KDM_MODU_MASTER] WHERE ([KDM_AUTH_TOKEN] = @Token)"
                 'add parameters
                 cmd.Parameters.AddWithValue("@Token", aKey)
                 'execute command

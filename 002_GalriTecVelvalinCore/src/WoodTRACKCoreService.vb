@@ -79,7 +79,7 @@ Partial Public Class WoodTRACKCoreService
 
                 Dim Station As StationMaster = GetStationBy(dbConn, ActivationKey)
                 If Station.IsError Then
-                    If Station.ErrCode = ErrorCode.NoRecordFound Then
+                    If Station.ErrCode = ErrorCode.NO_STATION_BY_NAME Then
                         rtn.SetError(ErrorCode.StationNotAuthorized, "Cannot authenticate workstation.  Activation Key Not Found.")
                         AppLogger.LogMsg(LogLevel.Warning, "Authentication Failed: Workstation with IP {0} and Activaction Key ({1}) Not Found", ClientIP, ActivationKey)
                     Else

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("GalriTec"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0.0+00335f297ca0e167cd05128e3bc733c4f0ac933b"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0.0+8061e56dd791af9921b910e84474a28f0d21d961"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("WoodTRACK Velvalin"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("WoodTRACK Velvalin Core Service"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
