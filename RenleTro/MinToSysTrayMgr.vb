@@ -3,18 +3,20 @@ Imports System.Windows.Forms
 Namespace RenleTro.Windows.Forms
 
     ''' <summary>
-    ''' While Enabled, minimising the form hides it behind a tray icon; double-clicking the icon
-    ''' restores it.
+    ''' While Enabled (False until set), minimising the form hides it behind a tray icon;
+    ''' double-clicking the icon restores it, to the state it had before it was minimised when
+    ''' restorePreviousState is True, else to Normal.
     ''' </summary>
     Public Class MinToSysTrayMgr
         Private ReadOnly mForm As Form
         Private ReadOnly mIcon As NotifyIcon
         Private mEnabled As Boolean
+        Private ReadOnly mRestorePreviousState As Boolean
         Private mRestoreState As FormWindowState = FormWindowState.Normal
 
-        Public Sub New(form As Form, enabled As Boolean)
+        Public Sub New(form As Form, restorePreviousState As Boolean)
             mForm = form
-            mEnabled = enabled
+            mRestorePreviousState = restorePreviousState
             mIcon = New NotifyIcon With {.Icon = form.Icon, .Text = Left(form.Text, 63), .Visible = False}
             AddHandler mIcon.DoubleClick, AddressOf Icon_DoubleClick
             AddHandler form.Resize, AddressOf Form_Resize
@@ -44,7 +46,7 @@ Namespace RenleTro.Windows.Forms
 
         Private Sub Icon_DoubleClick(sender As Object, e As EventArgs)
             mForm.Show()
-            mForm.WindowState = mRestoreState
+            mForm.WindowState = If(mRestorePreviousState, mRestoreState, FormWindowState.Normal)
             mForm.Activate()
             mIcon.Visible = False
         End Sub

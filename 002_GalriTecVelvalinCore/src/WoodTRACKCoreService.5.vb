@@ -238,7 +238,9 @@ Partial Public Class WoodTRACKCoreService
 
   Friend Shared Function GetClientAddress() As String
     ' Only valid inside a WCF operation call; outside one OperationContext.Current is Nothing.
-    Return TryCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty).Address
+    ' Mono's net.tcp transport adds no RemoteEndpointMessageProperty: there the address is Nothing.
+    Dim remote = TryCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
+    Return If(remote Is Nothing, Nothing, remote.Address)
   End Function
 
   Private Sub AddCoreServiceEvents(ByVal coreserviceevent As ICoreServiceEvents)

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("RenleTro"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+00335f297ca0e167cd05128e3bc733c4f0ac933b"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+73ba377fcde3231cc44c7836e114b5a7bb8b1673"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("RenleTro"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("RenleTro"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("GalriTec"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0.0+8061e56dd791af9921b910e84474a28f0d21d961"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0.0+73ba377fcde3231cc44c7836e114b5a7bb8b1673"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("WoodTRACK Velvalin"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("WoodTRACK Velvalin Core Service"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

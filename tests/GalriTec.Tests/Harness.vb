@@ -1,0 +1,203 @@
+Imports System.Data.SqlClient
+Imports System.Net.Sockets
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the SQL Server stand-in on a fresh database and the core service under mono-service, the
+''' way the README does, with the core's settings file pointing at the stand-in.
+''' </summary>
+Public Class CoreHost
+    Implements IDisposable
+
+    Public Const SqlPort As Integer = 14331
+    Public Const ServiceName As String = "WoodTRACKVelvalinCoreTest"
+    Public Shared ReadOnly LockFile As String = "/tmp/" & ServiceName & ".lock"
+    Public Shared ReadOnly SettingsFile As String = "/usr/share/GalriTec/WoodTRACK Velvalin/WoodTRACK.Velvalin.Core.config"
+    Public Shared ReadOnly Root As String = FindRoot()
+    Public Shared ReadOnly BuildConfig As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
+    Public Shared ReadOnly CoreBin As String = CopyCore()
+    Public Const CorePort As Integer = 18731
+    Public Const MonitorPort As Integer = 18732
+    Public ReadOnly ConnectionString As String = $"Data Source=127.0.0.1,{SqlPort};Initial Catalog=WoodTRACK;User ID=sa;Password=StandIn#1;Pooling=false;Enlist=false"
+    Private mSql As Process
+    Private ReadOnly mDataFile As String = Path.Combine(Path.GetTempPath(), "woodtrack-test-" & Guid.NewGuid().ToString("N") & ".db")
+
+    Public Sub New()
+        Me.New(True)
+    End Sub
+
+    Protected Sub New(startCore As Boolean)
+        WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
+        StartSql()
+        If startCore Then Me.StartCore()
+    End Sub
+
+    Private Shared Function FindRoot() As String
+        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(dir.FullName, "Velvalin.sln"))
+            dir = dir.Parent
+        Loop
+        Return dir.FullName
+    End Function
+
+    ''' <summary>
+    ''' A copy of the built core whose configuration file moves both hosts to the test ports, so that
+    ''' a core started from the README may run beside the tests.
+    ''' </summary>
+    Private Shared Function CopyCore() As String
+        Dim source = Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "bin", BuildConfig, "net48")
+        Dim target = Path.Combine(Path.GetTempPath(), "woodtrack-test-core")
+        Directory.CreateDirectory(target)
+        For Each file In Directory.GetFiles(source)
+            IO.File.Copy(file, Path.Combine(target, Path.GetFileName(file)), True)
+        Next
+        Dim config = Path.Combine(target, "WoodTRACK.Velvalin.Core.exe.config")
+        IO.File.WriteAllText(config, IO.File.ReadAllText(config).Replace(":8731/", ":" & CorePort & "/").Replace(":8732/", ":" & MonitorPort & "/"))
+        Return target
+    End Function
+
+    Public Shared Sub WriteSettings(text As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(SettingsFile))
+        File.WriteAllText(SettingsFile, text)
+    End Sub
+
+    Public Sub StartSql()
+        Dim exe = Path.Combine(Root, "stubs", "SqlServerStandIn", "bin", BuildConfig, "net48", "SqlServerStandIn.exe")
+        Dim schema = Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "Database", "WoodTRACK.sql")
+        mSql = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {SqlPort} ""{schema}"" ""{mDataFile}""") With {.UseShellExecute = False})
+        WaitForPort(SqlPort, True)
+    End Sub
+
+    Public Sub StopSql()
+        mSql.Kill()
+        mSql.WaitForExit()
+        WaitForPort(SqlPort, False)
+    End Sub
+
+    ''' <summary>Starts the core as the README does; returns once both hosts listen.</summary>
+    Public Sub StartCore()
+        Dim info As New ProcessStartInfo("mono-service", $"-l:{LockFile} -d:""{CoreBin}"" WoodTRACK.Velvalin.Core.exe") With {.UseShellExecute = False}
+        info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Path.GetTempPath(), "woodtrack-test-eventlog")
+        Process.Start(info).WaitForExit()
+        WaitForPort(CorePort, True)
+        WaitForPort(MonitorPort, True)
+    End Sub
+
+    ''' <summary>Stops the core as the README does (SIGTERM to the PID in the lock file).</summary>
+    Public Sub StopCore()
+        Dim pid = File.ReadAllText(LockFile).Trim()
+        Process.Start("kill", pid).WaitForExit()
+        Dim deadline = DateTime.Now.AddSeconds(30)
+        Do While File.Exists("/proc/" & pid) AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(200)
+        Loop
+        WaitForPort(MonitorPort, False)
+    End Sub
+
+    Public Shared Sub WaitForPort(port As Integer, listening As Boolean)
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do
+            Dim open As Boolean
+            Try
+                Using client As New TcpClient("127.0.0.1", port)
+                    open = True
+                End Using
+            Catch ex As SocketException
+                open = False
+            End Try
+            If open = listening Then Return
+            Threading.Thread.Sleep(250)
+        Loop While DateTime.Now < deadline
+        Throw New TimeoutException($"port {port} listening={Not listening}")
+    End Sub
+
+    ''' <summary>Runs one statement on the stand-in; values go in as @p0, @p1, ...</summary>
+    Public Function Sql(text As String, ParamArray values() As Object) As Integer
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(text, conn)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+            Next
+            conn.Open()
+            Return cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Public Function Scalar(text As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(text, conn)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+            Next
+            conn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>A station row that already holds a token, as AuthenticateStation leaves it.</summary>
+    Public Function SignedInStation(name As String) As String
+        Dim token = Guid.NewGuid().ToString()
+        Sql("INSERT INTO [KDM_MODU_MASTER] ([KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC], [KDM_AKEY], [KDM_LKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP]) VALUES (@p0, 'Scanner', @p1, @p2, 'LK', '127.0.0.1', @p3, @p4)",
+            name, "Station " & name, "AK-" & name, token, DateTime.Now)
+        Return token
+    End Function
+
+    Public Shared Function Binding() As NetTcpBinding
+        Return New NetTcpBinding(SecurityMode.None)
+    End Function
+
+    ''' <summary>A monitor's connection to ICoreUIService; callbacks go to the given handler.</summary>
+    Public Shared Function Monitor(callbacks As ICoreUIServiceEvents) As ICoreUIService
+        Return New DuplexChannelFactory(Of ICoreUIService)(New InstanceContext(callbacks), Binding(), $"net.tcp://localhost:{MonitorPort}/WoodTRACKCoreUIService").CreateChannel()
+    End Function
+
+    ''' <summary>A station's connection to ICoreService.</summary>
+    Public Shared Function Station() As ICoreService
+        Return New DuplexChannelFactory(Of ICoreService)(New InstanceContext(New StationCallbacks()), Binding(), $"net.tcp://localhost:{CorePort}/WoodTRACKCoreService").CreateChannel()
+    End Function
+
+    ''' <summary>Ends a duplex channel; Close would wait 60 s on Mono.</summary>
+    Public Shared Sub Abort(channel As Object)
+        DirectCast(channel, ICommunicationObject).Abort()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If File.Exists(LockFile) Then StopCore()
+        If mSql IsNot Nothing AndAlso Not mSql.HasExited Then StopSql()
+        File.Delete(mDataFile)
+    End Sub
+
+    Private Class StationCallbacks
+        Implements ICoreServiceEvents
+    End Class
+End Class
+
+''' <summary>Records the callbacks a monitor receives.</summary>
+Public Class MonitorCallbacks
+    Implements ICoreUIServiceEvents
+
+    Public ReadOnly Stations As New Concurrent.BlockingCollection(Of Tuple(Of StationEventType, StationInfo))
+    Public ReadOnly States As New Concurrent.BlockingCollection(Of ServiceStatus)
+
+    Public Sub StationChanged(EventType As StationEventType, StnInfo As StationInfo) Implements ICoreUIServiceEvents.StationChanged
+        Stations.Add(Tuple.Create(EventType, StnInfo))
+    End Sub
+
+    Public Sub ServiceStateChanged(Status As ServiceStatus) Implements ICoreUIServiceEvents.ServiceStateChanged
+        States.Add(Status)
+    End Sub
+
+    ''' <summary>Waits for a station callback that matches.</summary>
+    Public Function WaitForStation(type As StationEventType, name As String, Optional condition As Func(Of StationInfo, Boolean) = Nothing, Optional seconds As Integer = 30) As StationInfo
+        Dim item As Tuple(Of StationEventType, StationInfo) = Nothing
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        Do While Stations.TryTake(item, CInt(Math.Max(0, (deadline - DateTime.Now).TotalMilliseconds)))
+            If item.Item1 = type AndAlso item.Item2.Name = name AndAlso (condition Is Nothing OrElse condition(item.Item2)) Then Return item.Item2
+        Loop
+        Throw New TimeoutException($"no {type} for {name}")
+    End Function
+End Class
+
+<CollectionDefinition("core")>
+Public Class CoreCollection
+    Implements ICollectionFixture(Of CoreHost)
+End Class
