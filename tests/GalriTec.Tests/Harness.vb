@@ -27,7 +27,7 @@ Public Class CoreHost
         Me.New(True)
     End Sub
 
-    Protected Sub New(startCore As Boolean)
+    Friend Sub New(startCore As Boolean)
         WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
         StartSql()
         If startCore Then Me.StartCore()

@@ -1,0 +1,70 @@
+''' <summary>
+''' Start and stop (C1), the database state (C12) and the settings file (C14): each test starts its own
+''' stand-in and core, since it stops one of them.
+''' </summary>
+Public Class LifecycleTests
+
+    <Fact>
+    Public Sub DatabaseStateIsReportedOpenThenClosedWhenTheDatabaseGoes()
+        Using host As New CoreHost()
+            Dim events As New MonitorCallbacks()
+            Dim ui = CoreHost.Monitor(events)
+            Try
+                ui.Subscribe()
+                Dim statuses = ui.GetServiceStatuses()
+                Assert.Equal({"GalriTec_Evermark", "GalriTec_CustomerDataBase"}, statuses.Select(Function(s) s.ServiceName))
+                Assert.True(statuses.All(Function(s) s.IsOpen))
+
+                host.StopSql()
+                For attempt = 1 To 10
+                    ui.GetStationList()
+                    statuses = ui.GetServiceStatuses()
+                    If Not statuses.Any(Function(s) s.IsOpen) Then Exit For
+                Next
+                Assert.False(statuses.Any(Function(s) s.IsOpen))
+                Dim changed As ServiceStatus = Nothing
+                Assert.True(events.States.TryTake(changed, 10000))
+                Assert.Equal("GalriTec_Evermark", changed.ServiceName)
+                Assert.False(changed.IsOpen)
+            Finally
+                CoreHost.Abort(ui)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopClosesBothHostsAndEndsTheProcess()
+        Using host As New CoreHost()
+            Dim pid = Integer.Parse(File.ReadAllText(CoreHost.LockFile).Trim())
+            host.StopCore()
+            Assert.False(File.Exists("/proc/" & pid))
+            Assert.ThrowsAny(Of Exception)(Sub() CoreHost.Monitor(New MonitorCallbacks()).GetVersion())
+            host.StartCore()
+            Dim ui = CoreHost.Monitor(New MonitorCallbacks())
+            Assert.Equal("1.0.0.0", ui.GetVersion())
+            CoreHost.Abort(ui)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASettingsFileThatFailsToLoadIsRenamedAsideAndDefaultsAreUsed()
+        Dim folder = Path.GetDirectoryName(CoreHost.SettingsFile)
+        Using host As New CoreHost(False)
+            Dim good = File.ReadAllText(CoreHost.SettingsFile)
+            Dim bad = good.Replace("key=""ObservationLogPurgeDays"" value=""180""", "key=""ObservationLogPurgeDays"" value=""many""")
+            File.WriteAllText(CoreHost.SettingsFile, bad)
+            Try
+                host.StartCore()
+                Dim aside = Directory.GetFiles(folder, "WoodTRACK.Velvalin.Core.config.bad_*").Single()
+                Assert.Equal(bad, File.ReadAllText(aside))
+                Assert.Contains("dbserver.example\SQLEXPRESS", File.ReadAllText(CoreHost.SettingsFile))
+            Finally
+                For Each aside In Directory.GetFiles(folder, "*.bad_*")
+                    File.Delete(aside)
+                Next
+                CoreHost.WriteSettings(good)
+            End Try
+        End Using
+    End Sub
+
+End Class
