@@ -30,4 +30,20 @@ Public Class App
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The application icon (AppIcon.ico, embedded), loaded once and given to each form.
+    ''' </summary>
+    Public NotInheritable Class AppIcons
+        Private Shared mAppIcon As Icon
+
+        Public Shared Sub SetFormIcon(form As Form)
+            If mAppIcon Is Nothing Then
+                Using stream As IO.Stream = GetType(App).Assembly.GetManifestResourceStream("AppIcon.ico")
+                    mAppIcon = New Icon(stream)
+                End Using
+            End If
+            form.Icon = mAppIcon
+        End Sub
+    End Class
+
 End Class

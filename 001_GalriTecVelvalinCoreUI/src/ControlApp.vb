@@ -14,6 +14,15 @@ Class ControlApp
         _thisApp.Run(args)
     End Sub
 
+    ''' <summary>
+    ''' True in a Debug build.
+    ''' </summary>
+#If DEBUG Then
+    Public Shared ReadOnly IsDevelopment As Boolean = True
+#Else
+    Public Shared ReadOnly IsDevelopment As Boolean = False
+#End If
+
     Public Shared ReadOnly Property Instance As ControlApp
         Get
             Return _thisApp

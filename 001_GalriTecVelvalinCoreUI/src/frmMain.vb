@@ -219,15 +219,15 @@ Public Class frmMain
 
             With eType
                 Select Case eType
-                    Case StationEventType.Added
+                    Case StationEventType.StationAdded
                         stationEventAdded(StnInfo)
-                    Case StationEventType.StatusChanged
+                    Case StationEventType.StationLoggedOn
                         stationEventStatusChanged(StnInfo)
-                    Case StationEventType.Updated
+                    Case StationEventType.StationUpdated
                         stationEventUpdated(StnInfo)
-                    Case StationEventType.Removed
+                    Case StationEventType.StationRemoved
                         stationEventRemoved(StnInfo)
-                    Case StationEventType.ConfigUpdated
+                    Case StationEventType.StationRunEnable
                         stationEventConfigUpdated(StnInfo)
                 End Select
             End With
@@ -596,6 +596,8 @@ Public Class frmMain
 
         ' Empty bounds, as on first run, keep the designer's size and CenterScreen placement.
         If (Not App.Configuration.Bounds.IsEmpty) Then
+            ' Manual placement, or Mono centres the form again when it is shown.
+            Me.StartPosition = FormStartPosition.Manual
             Me.Bounds = App.Configuration.Bounds
         End If
         ' Bounds are applied before WindowState so that restoring from maximized returns to the
@@ -727,6 +729,16 @@ Public Class frmMain
 
     End Sub
 
+    ''' <summary>
+    ''' Mono's DataGridView never raises CellContentDoubleClick, only CellDoubleClick; there a
+    ''' double click on a cell that holds a value stands for it.
+    ''' </summary>
+    Private Sub dgvStationStatus_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvStationStatus.CellDoubleClick
+        If (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso
+            dgvStationStatus(e.ColumnIndex, e.RowIndex).Value IsNot Nothing) Then
+            dgvStationStatus_CellContentDoubleClick(sender, e)
+        End If
+    End Sub
 
     ''' <summary>
     ''' Fires every 600000 ms (10 minutes) and resynchronises every row from the core.
