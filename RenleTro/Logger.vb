@@ -97,7 +97,8 @@ Namespace RenleTro.Logger
 
         Public Sub New(level As LogLevel)
             MyBase.New(level)
-            Dim asm = Reflection.Assembly.GetEntryAssembly()
+            ' The program's assembly; the caller's where the host gives no entry assembly.
+            Dim asm = If(Reflection.Assembly.GetEntryAssembly(), Reflection.Assembly.GetCallingAssembly())
             Dim company = asm.GetCustomAttributes(GetType(Reflection.AssemblyCompanyAttribute), False).Cast(Of Reflection.AssemblyCompanyAttribute).Select(Function(a) a.Company).FirstOrDefault()
             Dim product = asm.GetCustomAttributes(GetType(Reflection.AssemblyProductAttribute), False).Cast(Of Reflection.AssemblyProductAttribute).Select(Function(a) a.Product).FirstOrDefault()
             Dim folder = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
