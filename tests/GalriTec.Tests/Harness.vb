@@ -21,6 +21,8 @@ Public Class CoreHost
     Public Const MonitorPort As Integer = 18732
     Public ReadOnly ConnectionString As String = $"Data Source=127.0.0.1,{SqlPort};Initial Catalog=WoodTRACK;User ID=sa;Password=StandIn#1;Pooling=false;Enlist=false"
     Private mSql As Process
+    ''' <summary>The machine's own settings, put back when the tests are done.</summary>
+    Private ReadOnly mSettingsBefore As String
     Private ReadOnly mDataFile As String = Path.Combine(Path.GetTempPath(), "woodtrack-test-" & Guid.NewGuid().ToString("N") & ".db")
 
     Public Sub New()
@@ -28,6 +30,7 @@ Public Class CoreHost
     End Sub
 
     Friend Sub New(startCore As Boolean)
+        mSettingsBefore = If(File.Exists(SettingsFile), File.ReadAllText(SettingsFile), Nothing)
         WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
         StartSql()
         If startCore Then Me.StartCore()
@@ -160,10 +163,11 @@ Public Class CoreHost
         DirectCast(channel, ICommunicationObject).Abort()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         If File.Exists(LockFile) Then StopCore()
         If mSql IsNot Nothing AndAlso Not mSql.HasExited Then StopSql()
         File.Delete(mDataFile)
+        If mSettingsBefore Is Nothing Then File.Delete(SettingsFile) Else File.WriteAllText(SettingsFile, mSettingsBefore)
     End Sub
 
     Private Class StationCallbacks

@@ -92,8 +92,8 @@ Public Class MonitorWindow
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            If mThread.IsAlive Then Ui(Sub() Form.Close())
-        Catch ex As ObjectDisposedException
+            If mThread.IsAlive AndAlso Form.IsHandleCreated Then Ui(Sub() Form.Close())
+        Catch ex As Exception When TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
             ' Closed already, by the test.
         End Try
         mThread.Join(30000)

@@ -5,10 +5,17 @@ Imports GalriTec.Velvalin.CoreUI
 Public Class MonitorFixture
     Inherits CoreHost
 
+    Private ReadOnly mSettingsBefore As String = If(File.Exists(MonitorSettings.File), File.ReadAllText(MonitorSettings.File), Nothing)
+
     Public Sub New()
         MonitorSettings.Write()
         ' The monitor's settings are read once per process, here.
         App.Configuration.StationViewOrder = ""
+    End Sub
+
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
+        If mSettingsBefore Is Nothing Then File.Delete(MonitorSettings.File) Else File.WriteAllText(MonitorSettings.File, mSettingsBefore)
     End Sub
 End Class
 
