@@ -197,7 +197,7 @@ Public Class MonitorTests
         Dim first = Process.Start(New ProcessStartInfo("mono", $"""{exe}""") With {.UseShellExecute = False})
         Try
             Dim deadline = DateTime.Now.AddSeconds(30)
-            Do Until Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Any() OrElse DateTime.Now > deadline
+            Do Until (Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Any() AndAlso File.ReadAllText(MonitorSettings.File).Contains("ServiceNameHost")) OrElse DateTime.Now > deadline
                 Threading.Thread.Sleep(200)
             Loop
             Assert.Equal("{ this is not json", File.ReadAllText(Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Single()))
