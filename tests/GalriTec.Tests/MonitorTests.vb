@@ -197,7 +197,14 @@ Public Class MonitorTests
         Dim first = Process.Start(New ProcessStartInfo("mono", $"""{exe}""") With {.UseShellExecute = False})
         Try
             Dim deadline = DateTime.Now.AddSeconds(30)
-            Do Until (Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Any() AndAlso File.ReadAllText(MonitorSettings.File).Contains("ServiceNameHost")) OrElse DateTime.Now > deadline
+            Dim settled = Function()
+                              Try
+                                  Return Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Any() AndAlso File.ReadAllText(MonitorSettings.File).TrimEnd().EndsWith("}")
+                              Catch ex As IOException
+                                  Return False
+                              End Try
+                          End Function
+            Do Until settled() OrElse DateTime.Now > deadline
                 Threading.Thread.Sleep(200)
             Loop
             Assert.Equal("{ this is not json", File.ReadAllText(Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj").Single()))
