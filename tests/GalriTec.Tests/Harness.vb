@@ -117,22 +117,20 @@ Public Class CoreHost
 
     ''' <summary>Runs one statement on the stand-in; values go in as @p0, @p1, ...</summary>
     Public Function Sql(text As String, ParamArray values() As Object) As Integer
-        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(text, conn)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
-            Next
-            conn.Open()
-            Return cmd.ExecuteNonQuery()
-        End Using
+        Return CInt(Run(text, values, Function(cmd) cmd.ExecuteNonQuery()))
     End Function
 
     Public Function Scalar(text As String, ParamArray values() As Object) As Object
+        Return Run(text, values, Function(cmd) cmd.ExecuteScalar())
+    End Function
+
+    Private Function Run(text As String, values() As Object, execute As Func(Of SqlCommand, Object)) As Object
         Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(text, conn)
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
             Next
             conn.Open()
-            Return cmd.ExecuteScalar()
+            Return execute(cmd)
         End Using
     End Function
 
