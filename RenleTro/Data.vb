@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Data.SqlClient
 
 Namespace RenleTro.Data

@@ -1,6 +1,5 @@
 ' Stand-in for SQL Server, used because SQL Server cannot be had on this machine.
 ' Runs T-SQL statements of one client connection on its own SQLite connection and writes the TDS results.
-Imports System.Data
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Mono.Data.Sqlite
