@@ -1,28 +1,9 @@
-Imports System.Threading
-
 Namespace RenleTro.Utility
 
     ''' <summary>
-    ''' A thread-safe first-in first-out queue whose Dequeue waits for an item.
+    ''' The type of SystemManager's event queue, which nothing in the program fills yet.
     ''' </summary>
     Public Class BlockingQueue(Of T)
-        Private ReadOnly mItems As New Queue(Of T)
-
-        Public Sub Enqueue(item As T)
-            SyncLock mItems
-                mItems.Enqueue(item)
-                Monitor.Pulse(mItems)
-            End SyncLock
-        End Sub
-
-        Public Function Dequeue(timeout_ms As Integer, ByRef item As T) As Boolean
-            SyncLock mItems
-                If mItems.Count = 0 AndAlso Not Monitor.Wait(mItems, timeout_ms) Then Return False
-                If mItems.Count = 0 Then Return False
-                item = mItems.Dequeue()
-                Return True
-            End SyncLock
-        End Function
     End Class
 
     Public NotInheritable Class Misc

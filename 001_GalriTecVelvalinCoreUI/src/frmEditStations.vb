@@ -94,8 +94,8 @@ Public Class frmEditStations
 
     Private Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         Dim stn = StationFromFields()
-        If stn.Name = "" OrElse stn.Name.Contains(",") OrElse mStations.Exists(Function(s) s.Name = stn.Name) Then
-            MessageBox.Show("Enter a new station name (without commas).", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        If stn.Name = "" OrElse stn.Name.Contains(",") Then
+            MessageBox.Show("Enter a station name (without commas).", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         ElseIf DBManager.AddStation(stn, mStations.Count + 1) Then
             _StnConfigChanged = True
             LoadStations(stn.Name)

@@ -87,6 +87,7 @@ Public Class SvcMain
       mCoreHost.Description.Behaviors.Add(New ServiceDiscoveryBehavior())
       ' Only the core host is made discoverable. The behaviour answers UDP multicast probes on the
       ' standard discovery endpoint, and the UI host is not advertised.
+      ' (Added to the description: Mono's AddServiceEndpoint rejects the discovery contract.)
       mCoreHost.Description.Endpoints.Add(New UdpDiscoveryEndpoint())
 
       ' The station manager starts only after both hosts open. If either Open throws, mSysMgr is

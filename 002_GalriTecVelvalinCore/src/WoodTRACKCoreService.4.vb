@@ -51,8 +51,10 @@ Partial Public Class WoodTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Rewrites the lookup row with the item's record id on the caller's command, which may be
+    ''' Rewrites the lookup rows with the item's record id on the caller's command, which may be
     ''' reused, so the parameters are cleared first. Any positive row count counts as success.
+    ''' (CreateTableScheduleUpdate has this shape but inserts into TableSchedule, which no lookup
+    ''' reads, so an update made there would never reach TableMaster_Get*.)
     ''' </summary>
     Friend Shared Function UpdateTableMaster(cmd As SqlClient.SqlCommand, item As TableMaster, ByRef errorMessage As String) As Boolean
         Dim success As Boolean = False

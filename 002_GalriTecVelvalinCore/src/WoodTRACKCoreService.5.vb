@@ -238,9 +238,9 @@ Partial Public Class WoodTRACKCoreService
 
   Friend Shared Function GetClientAddress() As String
     ' Only valid inside a WCF operation call; outside one OperationContext.Current is Nothing.
-    ' Mono's net.tcp transport adds no RemoteEndpointMessageProperty: there the address is Nothing.
+    ' Mono's net.tcp transport adds no RemoteEndpointMessageProperty: there the address is empty.
     Dim remote = TryCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
-    Return If(remote Is Nothing, Nothing, remote.Address)
+    Return If(remote Is Nothing, String.Empty, remote.Address)
   End Function
 
   Private Sub AddCoreServiceEvents(ByVal coreserviceevent As ICoreServiceEvents)

@@ -14,7 +14,6 @@ Namespace RenleTro.Velvalin.Core
         DbNotConfigured
         DatabaseQueryFailed
         DatabaseNullResults
-        NoRecordFound
         NoRecordsFound
         NO_STATION_BY_NAME
         StationNotAuthorized

@@ -17,6 +17,7 @@ Public Class CoreHost
     Public Shared ReadOnly Root As String = FindRoot()
     Public Shared ReadOnly BuildConfig As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
     Public Shared ReadOnly CoreBin As String = CopyCore()
+    Public Shared ReadOnly EventLog As String = Path.Combine(Path.GetTempPath(), "woodtrack-test-eventlog")
     Public Const CorePort As Integer = 18731
     Public Const MonitorPort As Integer = 18732
     Public ReadOnly ConnectionString As String = $"Data Source=127.0.0.1,{SqlPort};Initial Catalog=WoodTRACK;User ID=sa;Password=StandIn#1;Pooling=false;Enlist=false"
@@ -31,6 +32,7 @@ Public Class CoreHost
 
     Friend Sub New(startCore As Boolean)
         mSettingsBefore = If(File.Exists(SettingsFile), File.ReadAllText(SettingsFile), Nothing)
+        If Directory.Exists(EventLog) Then Directory.Delete(EventLog, True)
         WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
         StartSql()
         If startCore Then Me.StartCore()
@@ -81,7 +83,7 @@ Public Class CoreHost
     ''' <summary>Starts the core as the README does; returns once both hosts listen.</summary>
     Public Sub StartCore()
         Dim info As New ProcessStartInfo("mono-service", $"-l:{LockFile} -d:""{CoreBin}"" WoodTRACK.Velvalin.Core.exe") With {.UseShellExecute = False}
-        info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(Path.GetTempPath(), "woodtrack-test-eventlog")
+        info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLog
         Process.Start(info).WaitForExit()
         WaitForPort(CorePort, True)
         WaitForPort(MonitorPort, True)
@@ -97,6 +99,11 @@ Public Class CoreHost
         Loop
         WaitForPort(MonitorPort, False)
     End Sub
+
+    ''' <summary>Every entry the core has written to its event log.</summary>
+    Public Shared Function EventLogText() As String
+        Return String.Join(vbLf, Directory.GetFiles(EventLog, "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f).Replace(vbNullChar, "")))
+    End Function
 
     Public Shared Sub WaitForPort(port As Integer, listening As Boolean)
         Dim deadline = DateTime.Now.AddSeconds(60)
