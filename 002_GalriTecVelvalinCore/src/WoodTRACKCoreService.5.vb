@@ -252,7 +252,10 @@ Partial Public Class WoodTRACKCoreService
   Private Shared Sub RemoveCoreServiceEvents(ByVal coreserviceevent As ICoreServiceEvents)
     SyncLock mCoreServiceEvents
       Try
-        mCoreServiceEvents.Remove(coreserviceevent)
+        ' Mono hands out a new callback proxy on every call, and such a proxy never Equals another:
+        ' the entry to drop is the same proxy or one of the same session.
+        Dim i = mCoreServiceEvents.FindIndex(Function(e) e Is coreserviceevent OrElse DirectCast(e, IContextChannel).SessionId = DirectCast(coreserviceevent, IContextChannel).SessionId)
+        If i >= 0 Then mCoreServiceEvents.RemoveAt(i)
       Catch ex As Exception
       End Try
     End SyncLock
@@ -458,7 +461,10 @@ Public Class WoodTRACKCoreUIService
   Private Shared Sub RemoveCoreUIServiceEvents(ByVal coreuiserviceevent As ICoreUIServiceEvents)
     SyncLock mCoreUIServiceEvents
       Try
-        mCoreUIServiceEvents.Remove(coreuiserviceevent)
+        ' Mono hands out a new callback proxy on every call, and such a proxy never Equals another:
+        ' the entry to drop is the same proxy or one of the same session.
+        Dim i = mCoreUIServiceEvents.FindIndex(Function(e) e Is coreuiserviceevent OrElse DirectCast(e, IContextChannel).SessionId = DirectCast(coreuiserviceevent, IContextChannel).SessionId)
+        If i >= 0 Then mCoreUIServiceEvents.RemoveAt(i)
       Catch ex As Exception
       End Try
     End SyncLock

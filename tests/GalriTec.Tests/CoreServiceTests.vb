@@ -49,6 +49,35 @@ Public Class CoreServiceTests
     End Sub
 
     <Fact>
+    Public Sub MonitorsThatUnsubscribeOrGoAwayAreNoLongerCalled()
+        Dim leftEvents As New MonitorCallbacks(), liveEvents As New MonitorCallbacks()
+        Dim leaving = CoreHost.Monitor(leftEvents)
+        Dim gone = CoreHost.Monitor(New MonitorCallbacks())
+        Dim ui = CoreHost.Monitor(liveEvents)
+        Dim drops = Function() Text.RegularExpressions.Regex.Matches(CoreHost.EventLogText(), "from active list").Count
+        Try
+            leaving.Subscribe()
+            leaving.Unsubscribe()
+            gone.Subscribe()
+            CoreHost.Abort(gone)
+            ui.Subscribe()
+            Assert.True(ui.InsertStation(NewStation("UI-GONE", "Edger")))
+            ui.UpdateStationList()
+            liveEvents.WaitForStation(StationEventType.StationAdded, "UI-GONE")
+            Dim dropsAfterFirst = drops()
+
+            Assert.True(ui.UpdateStation(NewStation("UI-GONE", "Edger 2")))
+            ui.UpdateStationList()
+            liveEvents.WaitForStation(StationEventType.StationUpdated, "UI-GONE")
+            Assert.Equal(dropsAfterFirst, drops())
+            Assert.Empty(leftEvents.Stations)
+        Finally
+            CoreHost.Abort(leaving)
+            CoreHost.Abort(ui)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StatusFromAStationPutsItOnLineForTheMonitors()
         Dim token = mHost.SignedInStation("ST-ON")
         Dim events As New MonitorCallbacks()
