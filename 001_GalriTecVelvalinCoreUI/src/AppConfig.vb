@@ -20,7 +20,7 @@ Public Class AppConfig
     Public Property ServiceNameHost As String = "WoodTRACKVelvalinCore"
     ''' <summary>Station names, comma-separated, in the order the grid shows them first.</summary>
     Public Property StationViewOrder As String = ""
-    Public Property PathToTVNC As String = "/usr/bin/xtightvncviewer"
+    Public Property PathToTVNC As String = "/usr/bin/ssvncviewer"
     Public Property Bounds As Rectangle = Rectangle.Empty
     Public Property WindowState As FormWindowState = FormWindowState.Normal
     Public Property KeepWindowOnTop As Boolean = False
