@@ -352,7 +352,7 @@ Public Class WoodTRACKCoreUIService
   End Sub
 
   Public Sub Unsubscribe() Implements ICoreUIService.Unsubscribe
-    ' List.Remove drops only the first matching entry.
+    ' Only the first matching entry is dropped.
     RemoveCoreUIServiceEvents(OperationContext.Current.GetCallbackChannel(Of ICoreUIServiceEvents)())
   End Sub
 
