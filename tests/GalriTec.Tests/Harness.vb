@@ -94,7 +94,7 @@ Public Class CoreHost
         Dim pid = File.ReadAllText(LockFile).Trim()
         Process.Start("kill", pid).WaitForExit()
         Dim deadline = DateTime.Now.AddSeconds(30)
-        Do While File.Exists("/proc/" & pid) AndAlso DateTime.Now < deadline
+        Do While Directory.Exists("/proc/" & pid) AndAlso DateTime.Now < deadline
             Threading.Thread.Sleep(200)
         Loop
         WaitForPort(MonitorPort, False)

@@ -39,7 +39,7 @@ Public Class LifecycleTests
             Assert.Contains("Initializing DB Purge Manager", CoreHost.EventLogText())
             host.StopCore()
             Assert.Contains("Shutting down PortalObservations Purge Manager", CoreHost.EventLogText())
-            Assert.False(File.Exists("/proc/" & pid))
+            Assert.False(Directory.Exists("/proc/" & pid))
             Assert.ThrowsAny(Of Exception)(Sub() CoreHost.Monitor(New MonitorCallbacks()).GetVersion())
             host.StartCore()
             Dim ui = CoreHost.Monitor(New MonitorCallbacks())
