@@ -34,8 +34,15 @@ Public Class CoreHost
         mSettingsBefore = If(File.Exists(SettingsFile), File.ReadAllText(SettingsFile), Nothing)
         If Directory.Exists(EventLog) Then Directory.Delete(EventLog, True)
         WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
-        StartSql()
-        If startCore Then Me.StartCore()
+        ClearLock()
+        Try
+            StartSql()
+            If startCore Then Me.StartCore()
+        Catch
+            ' Nothing disposes an instance whose constructor throws.
+            MyClass.Dispose()
+            Throw
+        End Try
     End Sub
 
     Private Shared Function FindRoot() As String
@@ -80,24 +87,58 @@ Public Class CoreHost
         WaitForPort(SqlPort, False)
     End Sub
 
-    ''' <summary>Starts the core as the README does; returns once both hosts listen.</summary>
+    ''' <summary>
+    ''' Starts the core as the README does; returns once mono-service has started it, that is once
+    ''' it catches SIGTERM, and both hosts listen. mono-service sets its SIGTERM handler only after
+    ''' OnStart returns; a SIGTERM before that ends the process and leaves the lock file.
+    ''' </summary>
     Public Sub StartCore()
         Dim info As New ProcessStartInfo("mono-service", $"-l:{LockFile} -d:""{CoreBin}"" WoodTRACK.Velvalin.Core.exe") With {.UseShellExecute = False}
         info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLog
         Process.Start(info).WaitForExit()
+        WaitUntil(AddressOf CatchesSigTerm, "the core started")
         WaitForPort(CorePort, True)
         WaitForPort(MonitorPort, True)
     End Sub
 
     ''' <summary>Stops the core as the README does (SIGTERM to the PID in the lock file).</summary>
     Public Sub StopCore()
-        Dim pid = File.ReadAllText(LockFile).Trim()
+        Dim pid = CorePid()
         Process.Start("kill", pid).WaitForExit()
-        Dim deadline = DateTime.Now.AddSeconds(30)
-        Do While Directory.Exists("/proc/" & pid) AndAlso DateTime.Now < deadline
-            Threading.Thread.Sleep(200)
-        Loop
+        WaitUntil(Function() Not Directory.Exists("/proc/" & pid), "the core's process ended", 30)
         WaitForPort(MonitorPort, False)
+    End Sub
+
+    ''' <summary>The PID in the lock file; "" while there is none.</summary>
+    Private Shared Function CorePid() As String
+        Try
+            Return File.ReadAllText(LockFile).Trim()
+        Catch ex As IOException
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>True once the core's process catches SIGTERM (signal 15: bit 14 of SigCgt).</summary>
+    Private Shared Function CatchesSigTerm() As Boolean
+        Try
+            Dim caught = File.ReadAllLines($"/proc/{CorePid()}/status").Single(Function(l) l.StartsWith("SigCgt:")).Substring(7).Trim()
+            Return (Convert.ToUInt64(caught, 16) And &H4000UL) <> 0
+        Catch ex As IOException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Ends a test core that did not stop and deletes the lock file, which a core that ends without
+    ''' mono-service's cleanup leaves behind and which makes mono-service refuse every later start.
+    ''' </summary>
+    Private Shared Sub ClearLock()
+        Dim pid = CorePid()
+        If pid <> "" AndAlso File.Exists($"/proc/{pid}/cmdline") AndAlso File.ReadAllText($"/proc/{pid}/cmdline").Contains(LockFile) Then
+            Process.Start("kill", "-9 " & pid).WaitForExit()
+            WaitUntil(Function() Not Directory.Exists("/proc/" & pid), "the core's process killed")
+        End If
+        File.Delete(LockFile)
     End Sub
 
     ''' <summary>Every entry the core has written to its event log.</summary>
@@ -106,20 +147,24 @@ Public Class CoreHost
     End Function
 
     Public Shared Sub WaitForPort(port As Integer, listening As Boolean)
-        Dim deadline = DateTime.Now.AddSeconds(60)
-        Do
-            Dim open As Boolean
-            Try
-                Using client As New TcpClient("127.0.0.1", port)
-                    open = True
-                End Using
-            Catch ex As SocketException
-                open = False
-            End Try
-            If open = listening Then Return
-            Threading.Thread.Sleep(250)
-        Loop While DateTime.Now < deadline
-        Throw New TimeoutException($"port {port} listening={Not listening}")
+        WaitUntil(Function()
+                      Try
+                          Using client As New TcpClient("127.0.0.1", port)
+                              Return listening
+                          End Using
+                      Catch ex As SocketException
+                          Return Not listening
+                      End Try
+                  End Function, $"port {port} listening={listening}")
+    End Sub
+
+    ''' <summary>Waits until the condition holds; throws once the seconds have passed.</summary>
+    Public Shared Sub WaitUntil(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 60)
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        Do Until condition()
+            If DateTime.Now > deadline Then Throw New TimeoutException("not " & what)
+            Threading.Thread.Sleep(200)
+        Loop
     End Sub
 
     ''' <summary>Runs one statement on the stand-in; values go in as @p0, @p1, ...</summary>
@@ -169,10 +214,14 @@ Public Class CoreHost
     End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
-        If File.Exists(LockFile) Then StopCore()
-        If mSql IsNot Nothing AndAlso Not mSql.HasExited Then StopSql()
-        File.Delete(mDataFile)
-        If mSettingsBefore Is Nothing Then File.Delete(SettingsFile) Else File.WriteAllText(SettingsFile, mSettingsBefore)
+        Try
+            If File.Exists(LockFile) Then StopCore()
+        Finally
+            ClearLock()
+            If mSql IsNot Nothing AndAlso Not mSql.HasExited Then StopSql()
+            File.Delete(mDataFile)
+            If mSettingsBefore Is Nothing Then File.Delete(SettingsFile) Else File.WriteAllText(SettingsFile, mSettingsBefore)
+        End Try
     End Sub
 
     Private Class StationCallbacks

@@ -40,6 +40,7 @@ Public Class LifecycleTests
             host.StopCore()
             Assert.Contains("Shutting down PortalObservations Purge Manager", CoreHost.EventLogText())
             Assert.False(Directory.Exists("/proc/" & pid))
+            Assert.False(File.Exists(CoreHost.LockFile))
             Assert.ThrowsAny(Of Exception)(Sub() CoreHost.Monitor(New MonitorCallbacks()).GetVersion())
             host.StartCore()
             Dim ui = CoreHost.Monitor(New MonitorCallbacks())
@@ -57,9 +58,16 @@ Public Class LifecycleTests
             File.WriteAllText(CoreHost.SettingsFile, bad)
             Try
                 host.StartCore()
-                Dim aside = Directory.GetFiles(folder, "WoodTRACK.Velvalin.Core.config.bad_*").Single()
-                Assert.Equal(bad, File.ReadAllText(aside))
-                Assert.Contains("dbserver.example\SQLEXPRESS", File.ReadAllText(CoreHost.SettingsFile))
+                ' The core's threads read the settings after OnStart has opened the hosts.
+                CoreHost.WaitUntil(Function()
+                                       Try
+                                           Return Directory.GetFiles(folder, "WoodTRACK.Velvalin.Core.config.bad_*").Any() AndAlso
+                                               File.ReadAllText(CoreHost.SettingsFile).Contains("dbserver.example\SQLEXPRESS")
+                                       Catch ex As IOException
+                                           Return False
+                                       End Try
+                                   End Function, "the bad file put aside and the defaults written", 30)
+                Assert.Equal(bad, File.ReadAllText(Directory.GetFiles(folder, "WoodTRACK.Velvalin.Core.config.bad_*").Single()))
             Finally
                 For Each aside In Directory.GetFiles(folder, "*.bad_*")
                     File.Delete(aside)
