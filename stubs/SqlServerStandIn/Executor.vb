@@ -17,7 +17,7 @@ Public Class Executor
     Const WaitSeconds = 10   ' how long a writer waits for another connection's transaction
 
     Public Sub New(path As String)
-        Db = New SqliteConnection("Data Source=" & path & ";Version=3")
+        Db = New SqliteConnection("Data Source=" & path & ";Version=3;Journal Mode=WAL")   ' Open sets the journal mode, DELETE unless told
         Db.Open()
         Run("PRAGMA busy_timeout=" & WaitSeconds * 1000)
     End Sub

@@ -244,7 +244,7 @@ Public Module TSql
     Sub LoadSchema(file As String, dbPath As String)
         Dim fresh = Not IO.File.Exists(dbPath), ex As New Executor(dbPath)
         Try
-            If fresh Then ex.Run("PRAGMA journal_mode=WAL") : ex.Run("BEGIN")
+            If fresh Then ex.Run("BEGIN")
             For Each batch In Regex.Split(IO.File.ReadAllText(file), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
                 Dim t = StripDbo(Lex(batch))
                 If t.Count = 0 Then Continue For

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Net.Sockets
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -146,16 +145,17 @@ Public Class CoreHost
         Return String.Join(vbLf, Directory.GetFiles(EventLog, "*.log", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f).Replace(vbNullChar, "")))
     End Function
 
+    ''' <summary>
+    ''' Waits until a socket listens on the port, or none does, as /proc/net shows it. It opens no
+    ''' connection: under Mono, one made and closed just before the core stops can end the core with
+    ''' an unhandled exception from WCF's net.tcp session channel.
+    ''' </summary>
     Public Shared Sub WaitForPort(port As Integer, listening As Boolean)
-        WaitUntil(Function()
-                      Try
-                          Using client As New TcpClient("127.0.0.1", port)
-                              Return listening
-                          End Using
-                      Catch ex As SocketException
-                          Return Not listening
-                      End Try
-                  End Function, $"port {port} listening={listening}")
+        Dim local = ":" & port.ToString("X4")
+        WaitUntil(Function() {"/proc/net/tcp", "/proc/net/tcp6"}.SelectMany(AddressOf File.ReadLines).
+                      Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).
+                      Any(Function(f) f.Length > 3 AndAlso f(1).EndsWith(local) AndAlso f(3) = "0A") = listening,
+                  $"port {port} listening={listening}")
     End Sub
 
     ''' <summary>Waits until the condition holds; throws once the seconds have passed.</summary>
