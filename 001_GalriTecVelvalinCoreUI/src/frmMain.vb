@@ -207,7 +207,8 @@ Public Class frmMain
 
     ''' <summary>
     ''' Station callbacks arrive off the UI thread. BeginInvoke re-posts them asynchronously, and
-    ''' any exception in a handler is swallowed.
+    ''' any exception in a handler is swallowed. A StationAdded can follow the snapshot taken on
+    ''' connecting, while the core is still loading its stations, so it updates a row it finds.
     ''' </summary>
     Private Sub onStationEvent(eType As StationEventType, StnInfo As StationInfo)
 
@@ -220,7 +221,7 @@ Public Class frmMain
             With eType
                 Select Case eType
                     Case StationEventType.StationAdded
-                        stationEventAdded(StnInfo)
+                        stationEventUpdated(StnInfo)
                     Case StationEventType.StationLoggedOn
                         stationEventStatusChanged(StnInfo)
                     Case StationEventType.StationUpdated
@@ -303,8 +304,9 @@ Public Class frmMain
 
 
     ''' <summary>
-    ''' CreateCells sizes the row to the grid's columns. Reordering afterwards moves the new station
-    ''' into its configured position.
+    ''' CreateCells sizes the row to the grid's columns. The row is in the grid before its cells are
+    ''' set: setting them pumps queued station events, which must find it. Reordering afterwards
+    ''' moves the new station into its configured position.
     ''' </summary>
     Private Sub stationEventAdded(StnInfo As StationInfo)
 
@@ -314,11 +316,11 @@ Public Class frmMain
 
         Me.SuspendLayout()
 
-        ' Set the info about the Station and its current status.
-        setStationConfig(row, StnInfo)
-
         ' Add row to Grid.
         dgvStationStatus.Rows.Add(row)
+
+        ' Set the info about the Station and its current status.
+        setStationConfig(row, StnInfo)
 
         updateStationOrderInView()
         Me.ResumeLayout()
