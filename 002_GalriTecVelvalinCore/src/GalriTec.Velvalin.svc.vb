@@ -55,7 +55,7 @@ Partial Public Class WoodTRACKCoreService
                         ' DatabaseQueryFailed. The data call must keep to this convention for the
                         ' two cases to be told apart.
                         If (strMsg = String.Empty) Then
-                            pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The query to get the Ticket Log " +
+                            pResponse.SetError(ErrorCode.NoRecordsFound, "The query to get the Ticket Log " +
                                                "record found no matching records for the specified Inbound Unit.")
                         Else
                             pResponse.SetError(ErrorCode.DatabaseQueryFailed, "The WoodTRACKDA.TicketLog_GetByLabelNum() method call failed for the specified Label Number: " + LabelNum)
@@ -228,7 +228,7 @@ Partial Public Class WoodTRACKCoreService
                     '   Triggers the data access object to query all FG Item Code records.
                     If (GetFGItemCodeList(cConn, strMsg, pResponse.FGItemCodeList) = False) Then
                         If (strMsg = String.Empty) Then
-                            pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The query to get the Information " +
+                            pResponse.SetError(ErrorCode.NoRecordsFound, "The query to get the Information " +
                                                "record found no matching records for the specified Inbound Unit.")
                         Else
                             pResponse.SetError(ErrorCode.DatabaseQueryFailed, "The CoreDA.Information_GetAIByInboundUnit() method call failed for the specified Inbound Unit: ")
@@ -271,9 +271,9 @@ Partial Public Class WoodTRACKCoreService
     ''' <summary>
     ''' Inserts one Unit Master record inside a local transaction. bDoCommit starts True, so the
     ''' insert always runs once the caller authenticates, and its return value alone decides between
-    ''' Commit and Rollback. A failed Commit is logged and followed by a Rollback attempt, and a
-    ''' failed Rollback is only logged, so neither exception reaches the caller. pResponse.ErrMsg is
-    ''' handed straight to the data access call.
+    ''' Commit and Rollback. A failed insert or Commit is set on the response; a failed Commit is
+    ''' logged and followed by a Rollback attempt, and a failed Rollback is only logged, so neither
+    ''' exception reaches the caller. pResponse.ErrMsg is handed straight to the data access call.
     ''' </summary>
     Public Shared Function InternalUnitMaster_Insert(ByVal AuthToken As String, ByVal pUnitMaster As UnitMaster) As CoreResponse
         '
@@ -345,6 +345,7 @@ Partial Public Class WoodTRACKCoreService
                             '
                             '   Logs the Exception details.
                             AppLogger.LogMsg(LogLevel.Error, "Exception caught during data store COMMIT operation.", pEx.Message)
+                            pResponse.SetError(ErrorCode.TransactionError, pEx.Message)
                             '
                             '   Attempts to roll back the transaction.
                             Try
@@ -362,6 +363,9 @@ Partial Public Class WoodTRACKCoreService
                             End Try
                         End Try
                     Else
+                        '
+                        '   Sets the error, with the data access message if it gave one.
+                        pResponse.SetError(ErrorCode.TransactionError, pResponse.ErrMsg)
                         '
                         '   Attempts to roll back the transaction.
                         Try
@@ -477,6 +481,7 @@ Partial Public Class WoodTRACKCoreService
                             '
                             '   Logs the Exception details.
                             AppLogger.LogMsg(LogLevel.Error, "Exception caught during data store COMMIT operation.", pEx.Message)
+                            pResponse.SetError(ErrorCode.TransactionError, pEx.Message)
                             '
                             '   Attempts to roll back the transaction.
                             Try
@@ -494,6 +499,9 @@ Partial Public Class WoodTRACKCoreService
                             End Try
                         End Try
                     Else
+                        '
+                        '   Sets the error, with the data access message if it gave one.
+                        pResponse.SetError(ErrorCode.TransactionError, pResponse.ErrMsg)
                         '
                         '   Attempts to roll back the transaction.
                         Try
@@ -541,7 +549,7 @@ Partial Public Class WoodTRACKCoreService
 
     ''' <summary>
     ''' Returns the Unit Master records for one inbound unit and treats an empty result as
-    ''' DatabaseNullResults.
+    ''' NoRecordsFound.
     ''' </summary>
     Public Shared Function InternalUnitMaster_GetByInboundUnit(ByVal AuthToken As String, ByVal InboundUnit As Long) As CoreUnitMasterResponse
         '
@@ -572,9 +580,13 @@ Partial Public Class WoodTRACKCoreService
                     '
                     '   Triggers the data access object to query the Unit Master records.
                     If (GetUnitMastersForProductionRun(cConn, InboundUnit, strMsg, pResponse.UnitMasterList) = False) Then
-                        ' Unlike the ticket lookups, strMsg is not inspected here, so every False
-                        ' result gets the same error whatever the cause.
-                        pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The WoodTRACKDA.UnitMaster_GetByInboundUnit() method call failed for the specified Inbound Unit value.")
+                        ' As in the ticket lookups, an empty strMsg means no row was found, and a
+                        ' non-empty one means the call failed.
+                        If (strMsg = String.Empty) Then
+                            pResponse.SetError(ErrorCode.NoRecordsFound, "The query for all UnitMaster records by Inbound Unit found no matching database records.")
+                        Else
+                            pResponse.SetError(ErrorCode.UserAuthenticationFailed, "The WoodTRACKDA.UnitMaster_GetByInboundUnit() method call failed for the specified Inbound Unit value.")
+                        End If
                     Else
                         ' An empty list counts as an error here. Count is read directly, so
                         ' UnitMasterList must not be Nothing once the data call returns True.

@@ -74,6 +74,7 @@ Partial Public Class WoodTRACKCoreService
                                 result.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "CORE: TableMaster_Insert: An error occurred durring the commit - {0}", ex.Message)
+                                result.SetError(ErrorCode.TransactionError, ex.Message)
                                 ' Rollback after a failed commit can itself throw, for example
                                 ' when the transaction has already completed or the connection has
                                 ' dropped, so that failure is only logged.
@@ -87,6 +88,8 @@ Partial Public Class WoodTRACKCoreService
                         Else
                             ' When the insert reports failure nothing is committed, and the
                             ' rollback discards whatever the command did inside the transaction.
+                            ' The response carries the insert's message, if it gave one.
+                            result.SetError(ErrorCode.TransactionError, result.ErrMsg)
                             Try
                                 trans.Rollback()
                             Catch ex2 As Exception
@@ -151,6 +154,7 @@ Partial Public Class WoodTRACKCoreService
                                 result.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "CORE: TableMaster_Update: An error occurred durring the commit - {0}", ex.Message)
+                                result.SetError(ErrorCode.TransactionError, ex.Message)
                                 Try
                                     viable = False
                                     trans.Rollback()
@@ -159,6 +163,7 @@ Partial Public Class WoodTRACKCoreService
                                 End Try
                             End Try
                         Else
+                            result.SetError(ErrorCode.TransactionError, result.ErrMsg)
                             Try
                                 trans.Rollback()
                             Catch ex2 As Exception
@@ -204,13 +209,13 @@ Partial Public Class WoodTRACKCoreService
                 Else
                     RaiseEvent ClientTransactionReceived(station, "TableMaster_GetByRecordId")
 
-                    ' The helper fills result.TableMasterList, and its count after the call
-                    ' decides between the empty-result error and success. A failed query and an
-                    ' empty one are reported with different codes.
-                    If Not GetTableMasters(cn, RecordId, out_Msg, result.TableMasterList) Then
+                    ' The helper fills result.TableMasterList and sets out_Msg only when the
+                    ' query fails, so a failed query and an empty one are reported with different
+                    ' codes; otherwise the list's count decides between NoRecordsFound and success.
+                    If Not GetTableMasters(cn, RecordId, out_Msg, result.TableMasterList) AndAlso out_Msg <> String.Empty Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
-                        result.SetError(ErrorCode.InvalidUserNamePassword, "No record was selected for the specified ID")
+                        result.SetError(ErrorCode.NoRecordsFound, "No record was selected for the specified ID")
                     Else
                         ' OK, everything is A-ok and honey is in the oven. time to send it off.
                         result.ClearError()
@@ -251,10 +256,10 @@ Partial Public Class WoodTRACKCoreService
                 Else
                     RaiseEvent ClientTransactionReceived(station, "TableMaster_GetByTableName")
 
-                    If Not GetTableMasterByName(cn, TableName, out_Msg, result.TableMasterList) Then
+                    If Not GetTableMasterByName(cn, TableName, out_Msg, result.TableMasterList) AndAlso out_Msg <> String.Empty Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
-                        result.SetError(ErrorCode.InvalidUserNamePassword, "No record was selected for the specified ID")
+                        result.SetError(ErrorCode.NoRecordsFound, "No record was selected for the specified ID")
                     Else
                         ' OK, everything is A-ok and honey is in the oven. time to send it off.
                         result.ClearError()
@@ -296,10 +301,10 @@ Partial Public Class WoodTRACKCoreService
                 Else
                     RaiseEvent ClientTransactionReceived(station, "TableMaster_GetAll")
 
-                    If Not GetTableMasters(cn, out_Msg, result.TableMasterList) Then
+                    If Not GetTableMasters(cn, out_Msg, result.TableMasterList) AndAlso out_Msg <> String.Empty Then
                         result.SetError(ErrorCode.DbNotConfigured, "The database returned an error when extracting records")
                     ElseIf result.TableMasterList.Count < 1 Then
-                        result.SetError(ErrorCode.InvalidUserNamePassword, "No records were selected")
+                        result.SetError(ErrorCode.NoRecordsFound, "No records were selected")
                     Else
                         ' OK, everything is A-ok and honey is in the oven. time to send it off.
                         result.ClearError()

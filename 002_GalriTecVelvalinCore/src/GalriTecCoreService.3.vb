@@ -43,8 +43,9 @@ Partial Public Class WoodTRACKCoreService
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@inboundunits", ProdRunMaster.InboundUnits, 3999, True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@outboundunits", ProdRunMaster.OutboundUnits, 3999, True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@username", ProdRunMaster.User, 50, True))
-            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@opendate", ProdRunMaster.OpenDate.Value, True))
-            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@closedate", ProdRunMaster.CloseDate.Value, True))
+            ' A run that is still open has no CloseDate; a missing date is sent as NULL.
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@opendate", ProdRunMaster.OpenDate.GetValueOrDefault(), True))
+            cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@closedate", ProdRunMaster.CloseDate.GetValueOrDefault(), True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@status", ProdRunMaster.Status, 50, True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@inputmaterial", ProdRunMaster.InputMaterial, 100, True))
             cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@outputmaterial", ProdRunMaster.OutputMaterial, 100, True))

@@ -151,14 +151,15 @@ _ReturnRetval:
                     End If
 
                     If isSuccess Then
-                        ' Commit exceptions are caught and logged, then a rollback is
-                        ' attempted. Neither exception leaves the method, so the caller gets a
-                        ' response object rather than a fault.
+                        ' Commit exceptions are caught, logged and set on the response, then a
+                        ' rollback is attempted. Neither exception leaves the method, so the
+                        ' caller gets a response object rather than a fault.
                         Try
                             tkTrans.Commit()
                             retval.ClearError()
                         Catch ex As Exception
                             LogMsg(LogLevel.ERROR_, "Commit Exception Type: {0}", ex.Message)
+                            retval.SetError(ErrorCode.TransactionError, ex.Message)
                             Try
                                 isSuccess = False
                                 tkTrans.Rollback()
@@ -168,7 +169,9 @@ _ReturnRetval:
                         End Try
                     Else
                         ' This rollback undoes anything the insert wrote before it failed, so
-                        ' no partial run record is left behind.
+                        ' no partial run record is left behind. The response carries the
+                        ' insert's message, if it gave one.
+                        retval.SetError(ErrorCode.TransactionError, retval.ErrMsg)
                         Try
                             tkTrans.Rollback()
                         Catch ex2 As Exception
@@ -190,7 +193,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {1}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
 
         ' The timestamp is taken after the connection is released. It comes from the server's
         ' local clock, not UTC.
@@ -234,6 +237,7 @@ _ReturnRetval:
                             retval.ClearError()
                         Catch ex As Exception
                             LogMsg(LogLevel.ERROR_, "Commit Exception Type: {0}", ex.Message)
+                            retval.SetError(ErrorCode.TransactionError, ex.Message)
                             Try
                                 isSuccess = False
                                 tkTrans.Rollback()
@@ -242,6 +246,7 @@ _ReturnRetval:
                             End Try
                         End Try
                     Else
+                        retval.SetError(ErrorCode.TransactionError, retval.ErrMsg)
                         Try
                             tkTrans.Rollback()
                         Catch ex2 As Exception
@@ -263,7 +268,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {1}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
 
         retval.CurrentTime = DateTime.Now()
         Return retval

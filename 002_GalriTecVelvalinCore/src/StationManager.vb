@@ -129,9 +129,12 @@ Public Class StationManager
 
     Dim StnInfoList As New List(Of StationInfo)
 
-    ' This is a new list holding the same StationInfo objects. Callers can enumerate it while the
-    ' tracked list changes, but changes to an entry are seen by both lists.
-    StnInfoList.AddRange(mStnInfoList)
+    ' This is a new list holding the same StationInfo objects, copied under the list's lock.
+    ' Callers can enumerate it while the tracked list changes, but changes to an entry are seen
+    ' by both lists.
+    SyncLock mStnInfoList
+      StnInfoList.AddRange(mStnInfoList)
+    End SyncLock
 
     Return StnInfoList
 
@@ -315,6 +318,9 @@ Public Class StationManager
     RemoveHandler WoodTRACKCoreService.ClientTransactionReceived, AddressOf StationManager_ClientTransactionReceived
     RemoveHandler WoodTRACKCoreService.ClientConnectionChanged, AddressOf StationManager_ClientConnectionChanged
 
+    ' Stop the idle check; the timer exists only once initialization has succeeded
+    If mCheckForIdleStationsTimer IsNot Nothing Then mCheckForIdleStationsTimer.Dispose()
+
     ' Close tcp connections
     CloseAllStations()
 
@@ -452,7 +458,6 @@ Public Class StationManager
                 StnInfo.StnMaster.LicenseKey = StnMaster.LicenseKey
                 RaiseEvent StationChanged(StationEventType.StationUpdated, StnInfo)
               End If
-              RaiseEvent StationChanged(StationEventType.StationUpdated, StnInfo)
               StnIsPresent = True
               Exit For
             End If

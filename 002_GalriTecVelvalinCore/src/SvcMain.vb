@@ -55,8 +55,8 @@ Public Class SvcMain
   '*************************************************************************************************
   Protected Overrides Sub OnStart(ByVal args() As String)
 
-    ' Any startup failure is logged as a warning and swallowed, so OnStart still returns normally.
-    ' Steps after the failing one are skipped.
+    ' Any startup failure is logged as an error and rethrown, so the service does not run without
+    ' its hosts. Steps after the failing one are skipped.
     Try
 
       ' We start by initializing the logging for the application. 
@@ -104,7 +104,9 @@ Public Class SvcMain
       mPurgeMgr.Start()
 
     Catch ex As Exception
-      AppLogger.LogMsgUncond(LogLevel.Warning, "Service OnStart exec error. Msg={0}", ex.Message)
+      ' Rethrown, so the service control manager reports the start as failed.
+      AppLogger.LogMsgUncond(LogLevel.Error, "Service OnStart exec error. Msg={0}", ex.Message)
+      Throw
     End Try
 
   End Sub
@@ -129,9 +131,10 @@ Public Class SvcMain
     ' the AppLogger event log source.
     EventLog.WriteEntry("Service stopping", EventLogEntryType.Information)
 
-    ' Shutdown the wcf endpoints
-    mCoreHost.Close()
-    mCoreUIHost.Close()
+    ' Shutdown the wcf endpoints; a host that is missing or not open is aborted, so the rest still
+    ' shuts down
+    If mCoreHost IsNot Nothing AndAlso mCoreHost.State = CommunicationState.Opened Then mCoreHost.Close() Else mCoreHost?.Abort()
+    If mCoreUIHost IsNot Nothing AndAlso mCoreUIHost.State = CommunicationState.Opened Then mCoreUIHost.Close() Else mCoreUIHost?.Abort()
 
     ' Shutdown all the threads with a 5 second timeout
     ThreadManager.ShutdownThreads(5000, mSysMgr, mPurgeMgr)

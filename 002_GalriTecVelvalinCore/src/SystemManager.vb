@@ -164,14 +164,17 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     End Function
 
     ''' <summary>
-    ''' Handlers are removed before Shutdown, so no changes are forwarded during teardown.
+    ''' Handlers are removed before Shutdown, so no changes are forwarded during teardown. There is
+    ''' no station manager to stop when InitManager failed before creating it.
     ''' </summary>
     Protected Sub ShutdownManager()
         AppLogger.LogMsgUncond(LogLevel.Debug, "SystemManager.ShutdownManager: ShutdownManager Starting Shutdown.")
         RemoveHandler WoodTRACKCoreService.DatabaseConnectionStateChanged, AddressOf DBConnectionStateChanged
-        RemoveHandler mStnMgr.StationChanged, AddressOf mStnMgr_StationChanged
-        mStnMgr.Shutdown()
-        mStnMgr.WaitForShutdown(-1)
+        If mStnMgr IsNot Nothing Then
+            RemoveHandler mStnMgr.StationChanged, AddressOf mStnMgr_StationChanged
+            mStnMgr.Shutdown()
+            mStnMgr.WaitForShutdown(-1)
+        End If
     End Sub
 
     ''' <summary>

@@ -14,7 +14,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Inserts one lookup row on the caller's command, which may be reused, so the parameters are
     ''' cleared first.
     ''' </summary>
-    Friend Shared Function AddTableMaster(cmd As SqlClient.SqlCommand, item As TableMaster, Optional errorMessage As String = Nothing) As Boolean
+    Friend Shared Function AddTableMaster(cmd As SqlClient.SqlCommand, item As TableMaster, Optional ByRef errorMessage As String = Nothing) As Boolean
         Dim success As Boolean = False
         Try
             AppLogger.LogMsg(LogLevel.Diagnostic, "adding table master")
@@ -103,12 +103,13 @@ Partial Public Class WoodTRACKCoreService
                         'done
                         tables.Add(table)
                         ' Success means at least one row was read. An empty result returns False,
-                        ' just like an exception does.
+                        ' just like an exception does; only an exception sets errorMessage.
                         success = True
                     End While
                 End Using
             End Using
         Catch ex As Exception
+            errorMessage = ex.Message
             AppLogger.LogMsg(LogLevel.Severe, "Couldn't get table masters by id: {0}", ex.Message)
         End Try
         Return success
@@ -137,13 +138,14 @@ Partial Public Class WoodTRACKCoreService
                         table.TimeStamp = SqlConnectionManager.GetDateValue(reader("TM_TIMESTAMP"), #1/1/1900#)
                         'done
                         tables.Add(table)
-                        ' False when no row matches, so an unknown name looks the same as a failed
-                        ' query.
+                        ' False when no row matches, as for a failed query; only a failed query
+                        ' sets errorMessage.
                         success = True
                     End While
                 End Using
             End Using
         Catch ex As Exception
+            errorMessage = ex.Message
             AppLogger.LogMsg(LogLevel.Severe, "Couldn't get table masters by name: {0}", ex.Message)
         End Try
         Return success
@@ -175,6 +177,7 @@ Partial Public Class WoodTRACKCoreService
                 End Using
             End Using
         Catch ex As Exception
+            errorMessage = ex.Message
             AppLogger.LogMsg(LogLevel.Severe, "Couldn't get table masters: {0}", ex.Message)
         End Try
 

@@ -109,8 +109,8 @@ Partial Public Class WoodTRACKCoreService
                             rtn.SetError(ErrorCode.InvalidLicenseKey, "")
                         End If
                     End If
-                    AppLogger.LogMsg(LogLevel.Debug, "Returning value for {1} is error: {0}", Station.Name, Station.IsError.ToString())
-                    RaiseEvent ClientConnectionChanged(Station, Not Station.IsError)
+                    AppLogger.LogMsg(LogLevel.Debug, "Returning value for {1} is error: {0}", rtn.IsError.ToString(), Station.Name)
+                    RaiseEvent ClientConnectionChanged(Station, Not rtn.IsError)
                 End If
             Else
                 rtn.SetError(ErrorCode.TXDBError, "Cannot Open Database Connection")
@@ -163,6 +163,7 @@ Partial Public Class WoodTRACKCoreService
                                 rtn.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Warning, "TicketLog Insert - Commit Transaction Failed: {0}", ex.Message)
+                                rtn.SetError(ErrorCode.TXDBError, ex.Message)
                                 Try
                                     ok = False
                                     trans.Rollback()
@@ -172,6 +173,7 @@ Partial Public Class WoodTRACKCoreService
                                 Exit Try
                             End Try
                         Else
+                            rtn.SetError(ErrorCode.TXDBError, rtn.ErrMsg)
                             Try
                                 trans.Rollback()
                             Catch ex As Exception
@@ -201,6 +203,7 @@ Partial Public Class WoodTRACKCoreService
                                 rtn.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Warning, "TicketLog Insert - Commit Transaction Failed: {0}", ex.Message)
+                                rtn.SetError(ErrorCode.TXDBError, ex.Message)
                                 Try
                                     ok = False
                                     trans.Rollback()
@@ -209,12 +212,15 @@ Partial Public Class WoodTRACKCoreService
                                 End Try
                             End Try
                         Else
+                            rtn.SetError(ErrorCode.TXDBError, rtn.ErrMsg)
                             Try
                                 trans.Rollback()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Warning, "Transaction Rollback Failed: {0}", ex.Message)
                             End Try
                         End If
+                        ' The first line that fails ends the loop, so its error stays on the response.
+                        If Not ok Then Exit For
                     Next
                 End If
             Else
@@ -262,6 +268,7 @@ Partial Public Class WoodTRACKCoreService
                                 rtn.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Warning, "TicketLogRecord Insert - Commit Transaction Failed: {0}", ex.Message)
+                                rtn.SetError(ErrorCode.TXDBError, ex.Message)
                                 Try
                                     trans.Rollback()
                                 Catch ex2 As Exception
@@ -269,6 +276,7 @@ Partial Public Class WoodTRACKCoreService
                                 End Try
                             End Try
                         Else
+                            rtn.SetError(ErrorCode.TXDBError, rtn.ErrMsg)
                             Try
                                 trans.Rollback()
                             Catch ex As Exception

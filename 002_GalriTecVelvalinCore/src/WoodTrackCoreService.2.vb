@@ -241,10 +241,11 @@ Partial Public Class WoodTRACKCoreService
                 End Using
             End If
         Catch exception As Exception
-            ' An exception in the detail query leaves success True, so the caller gets the label
-            ' with only the details read so far and errorMsg set. Nothing is logged in this
-            ' method.
+            ' An exception in either query is a failure, so the caller never gets a label with
+            ' only the details read so far.
+            success = False
             errorMsg = exception.Message
+            AppLogger.LogMsg(LogLevel.Error, "GetVelvalinLabelById: {0}", exception.Message)
         End Try
 
         Return success

@@ -111,6 +111,7 @@ Public Class StationServiceTests
         Dim changed = Unit("5001", "6002", New DateTime(2026, 3, 9))
         changed.CountedBy = "lee"
         Assert.False(Run(Function(s) s.UnitMaster_Update(token, changed)).IsError)
+        Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.UnitMaster_Update(token, Unit("5009", "6009", New DateTime(2026, 3, 9)))).ErrCode)
 
         Assert.Equal(2, Run(Function(s) s.UnitMaster_GetByInboundUnit(token, 5001)).UnitMasterList.Count)
         Dim pair = Run(Function(s) s.UnitMaster_GetByInboundAndOutboundUnit(token, 5001, 6002)).UnitMasterList.Single()
@@ -132,6 +133,9 @@ Public Class StationServiceTests
         Dim prodRun As New ProductionRunMaster With {.ProdRun = "PR-77", .MachineCenter = "RIP", .MachineID = "RIP-2", .StationName = "RUN-1",
             .InboundUnits = "5001", .User = "kim", .OpenDate = New DateTime(2026, 4, 1, 6, 0, 0), .Status = "Open", .MaterialUM = "BF"}
         Assert.False(Run(Function(s) s.ProductionRunMaster_Insert(token, prodRun)).IsError)
+        prodRun.InboundUnits = "5001,5002"
+        Assert.False(Run(Function(s) s.ProductionRunMaster_Update(token, prodRun)).IsError)
+        Assert.Equal("5001,5002", Run(Function(s) s.ProductionRunMaster_GetByMachineCenterAndMachineID(token, "RIP", "RIP-2")).ProductionRunList.Single().InboundUnits)
         prodRun.Status = "Closed"
         prodRun.CloseDate = New DateTime(2026, 4, 1, 14, 0, 0)
         Assert.False(Run(Function(s) s.ProductionRunMaster_Update(token, prodRun)).IsError)
@@ -140,6 +144,8 @@ Public Class StationServiceTests
         Assert.Equal("Closed", found.Status)
         Assert.Equal(New DateTime(2026, 4, 1, 14, 0, 0), found.CloseDate.Value)
         Assert.Equal("kim", found.User)
+        prodRun.ProdRun = "PR-NONE"
+        Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.ProductionRunMaster_Update(token, prodRun)).ErrCode)
     End Sub
 
     <Fact>
@@ -156,6 +162,8 @@ Public Class StationServiceTests
         Assert.False(Run(Function(s) s.TableMaster_Insert(token, New TableMaster With {.RecordId = 902, .TableName = "Species", .TableEntry = "ASH", .TimeStamp = New DateTime(2026, 1, 1)})).IsError)
         entry.Description = "White oak"
         Assert.False(Run(Function(s) s.TableMaster_Update(token, entry)).IsError)
+        Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.TableMaster_Update(token, New TableMaster With {.RecordId = 999, .TableName = "Species", .TimeStamp = New DateTime(2026, 1, 1)})).ErrCode)
+        Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.TableMaster_Insert(token, New TableMaster With {.RecordId = 903, .TableName = "Species", .TableEntry = "ELM"})).ErrCode)
         Assert.Equal("White oak", Run(Function(s) s.TableMaster_GetByRecordId(token, 901)).TableMasterList.Single().Description)
         Assert.Equal(2, Run(Function(s) s.TableMaster_GetByTableName(token, "Species")).TableMasterList.Count)
         Assert.True(Run(Function(s) s.TableMaster_GetAll(token)).TableMasterList.Count >= 2)
@@ -165,16 +173,16 @@ Public Class StationServiceTests
     Public Sub EmptyResultsAnswerTheErrorCodeEachOperationSets()
         Dim token = mHost.SignedInStation("EMPTY-1")
         Dim missingLabel = Run(Function(s) s.TicketLog_GetByLabelNum(token, "NO-SUCH-LABEL"))
-        Assert.Equal(ErrorCode.UserAuthenticationFailed, missingLabel.ErrCode)
+        Assert.Equal(ErrorCode.NoRecordsFound, missingLabel.ErrCode)
         Assert.Contains("found no matching records", missingLabel.ErrMsg)
         Assert.Equal(ErrorCode.DatabaseNullResults, Run(Function(s) s.TicketLog_GetHighestLabelNum(token, "XX")).ErrCode)
-        Assert.Equal(ErrorCode.UserAuthenticationFailed, Run(Function(s) s.UnitMaster_GetByInboundUnit(token, 999999)).ErrCode)
+        Assert.Equal(ErrorCode.NoRecordsFound, Run(Function(s) s.UnitMaster_GetByInboundUnit(token, 999999)).ErrCode)
         Assert.False(Run(Function(s) s.UnitMaster_GetByInboundAndOutboundUnit(token, 999999, 1)).IsError)
         Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.UnitMaster_GetByDateRange(token, New DateTime(1990, 1, 1), New DateTime(1990, 1, 2))).ErrCode)
         Assert.Empty(Run(Function(s) s.SageUnitMaster_GetByUnitID(token, "NO-LOT")).SageUnitMasterList)
         Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.ProductionRunMaster_GetByMachineCenterAndMachineID(token, "NONE", "NONE")).ErrCode)
         Assert.Equal(ErrorCode.TransactionError, Run(Function(s) s.MachineCenterInfo_GetByMachineCenter(token, "NONE")).ErrCode)
-        Assert.Equal(ErrorCode.DbNotConfigured, Run(Function(s) s.TableMaster_GetByRecordId(token, -5)).ErrCode)
+        Assert.Equal(ErrorCode.NoRecordsFound, Run(Function(s) s.TableMaster_GetByRecordId(token, -5)).ErrCode)
     End Sub
 
     <Fact>
