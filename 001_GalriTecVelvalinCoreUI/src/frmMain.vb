@@ -207,7 +207,7 @@ Public Class frmMain
 
     ''' <summary>
     ''' Station callbacks arrive off the UI thread. BeginInvoke re-posts them asynchronously, and
-    ''' any exception in a handler is swallowed. A StationAdded can follow the snapshot taken on
+    ''' any exception in a handler is logged. A StationAdded can follow the snapshot taken on
     ''' connecting, while the core is still loading its stations, so it updates a row it finds.
     ''' </summary>
     Private Sub onStationEvent(eType As StationEventType, StnInfo As StationInfo)
@@ -234,7 +234,7 @@ Public Class frmMain
             End With
 
         Catch ex As Exception
-
+            AppLogger.LogMsg(LogLevel.ERROR, "onStationEvent(): {0}", ex.ToString)
         End Try
 
     End Sub
@@ -263,6 +263,7 @@ Public Class frmMain
             End With
 
         Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.ERROR, "onServiceStateStateChanged(): {0}", ex.ToString)
         End Try
 
     End Sub
@@ -449,7 +450,7 @@ Public Class frmMain
         End If
         Dim x As Boolean = status.IsEnabled
 
-        If (status.IsRunning) Then
+        If (status.IsEnabled) Then
             setCellContent(row.Cells(5), "Is Enable", Color.Black, Color.LimeGreen)
         Else
             setCellContent(row.Cells(5), "Is Disabled", Color.White, Color.Red)
@@ -506,7 +507,7 @@ Public Class frmMain
 
         ' Trims both sides before comparing, unlike findRowInGrid. Returns -1 when no row matches.
         For rowNdx = 0 To dgvStationStatus.Rows.Count - 1
-            If (dgvStationStatus.Rows(rowNdx).Cells(0).Value.ToString.Trim = name.Trim) Then
+            If (Convert.ToString(dgvStationStatus.Rows(rowNdx).Cells(0).Value).Trim = name.Trim) Then
                 Return rowNdx
             End If
         Next
@@ -515,13 +516,13 @@ Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' Exact, case-sensitive match on column 0. The first matching row wins, and Nothing is
-    ''' returned when none match.
+    ''' Exact, case-sensitive match on column 0, where an empty cell reads as "". The first matching
+    ''' row wins, and Nothing is returned when none match.
     ''' </summary>
     Private Function findRowInGrid(name As String) As DataGridViewRow
 
         For Each row As DataGridViewRow In dgvStationStatus.Rows
-            If (row.Cells(0).Value.ToString() = name) Then
+            If (Convert.ToString(row.Cells(0).Value) = name) Then
                 Return row
             End If
         Next
@@ -662,6 +663,8 @@ Public Class frmMain
 
                 updateStatusBar(tsslCustomerDBStatus, App.Configuration.CustomerInitialCatalog, False)
                 RenleTro.Threading.ThreadManager.ShutdownThreads(1000, _core)
+                ' The stopped client is dropped, so the refresh timer leaves it alone.
+                _core = Nothing
             End If
         End If
 
@@ -690,7 +693,8 @@ Public Class frmMain
                             isConnected
                            )
 
-        If (isConnected) Then
+        ' A change posted before the host stopped finds no client, and is shown as offline.
+        If (isConnected AndAlso _core IsNot Nothing) Then
             Me.mnuToolsEditStations.Enabled = True
 
             Dim svcStatuses As List(Of ServiceStatus) = _core.GetServiceStatuses()
