@@ -32,7 +32,7 @@ Public Class CoreHost
     Friend Sub New(startCore As Boolean)
         mSettingsBefore = If(File.Exists(SettingsFile), File.ReadAllText(SettingsFile), Nothing)
         If Directory.Exists(EventLog) Then Directory.Delete(EventLog, True)
-        WriteSettings(File.ReadAllText(Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
+        WriteSettings(File.ReadAllText(Path.Combine(Root, "GalriTec.Velvalin.Core", "WoodTRACK.Velvalin.Core.config")).Replace("127.0.0.1,14330", "127.0.0.1," & SqlPort))
         ClearLock()
         Try
             StartSql()
@@ -57,7 +57,7 @@ Public Class CoreHost
     ''' a core started from the README may run beside the tests.
     ''' </summary>
     Private Shared Function CopyCore() As String
-        Dim source = Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "bin", BuildConfig, "net48")
+        Dim source = Path.Combine(Root, "GalriTec.Velvalin.Core", "bin", BuildConfig, "net48")
         Dim target = Path.Combine(Path.GetTempPath(), "woodtrack-test-core")
         Directory.CreateDirectory(target)
         For Each file In Directory.GetFiles(source)
@@ -75,7 +75,7 @@ Public Class CoreHost
 
     Public Sub StartSql()
         Dim exe = Path.Combine(Root, "stubs", "SqlServerStandIn", "bin", BuildConfig, "net48", "SqlServerStandIn.exe")
-        Dim schema = Path.Combine(Root, "002_GalriTecVelvalinCore", "src", "Database", "WoodTRACK.sql")
+        Dim schema = Path.Combine(Root, "GalriTec.Velvalin.Core", "Database", "WoodTRACK.sql")
         mSql = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {SqlPort} ""{schema}"" ""{mDataFile}""") With {.UseShellExecute = False})
         WaitForPort(SqlPort, True)
     End Sub

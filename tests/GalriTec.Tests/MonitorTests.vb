@@ -189,7 +189,7 @@ Public Class MonitorTests
 
     <Fact>
     Public Sub TheProgramStartsOnceAndPutsABadSettingsFileAside()
-        Dim exe = Path.Combine(CoreHost.Root, "001_GalriTecVelvalinCoreUI", "src", "bin", CoreHost.BuildConfig, "net48", "WoodTRACK.Velvalin.CoreUI.exe")
+        Dim exe = Path.Combine(CoreHost.Root, "GalriTec.Velvalin.CoreUI", "bin", CoreHost.BuildConfig, "net48", "WoodTRACK.Velvalin.CoreUI.exe")
         For Each aside In Directory.GetFiles(MonitorSettings.Folder, "AppConfig-*.baj")
             File.Delete(aside)
         Next
