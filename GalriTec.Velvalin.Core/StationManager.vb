@@ -356,7 +356,7 @@ Public Class StationManager
 
       ' Initialize the service
       Status = WoodTRACKCoreService.ExecuteMaintenanceQuery()
-      ' The station list is read only after InitService reports success. Otherwise Status stays
+      ' The station list is read only after ExecuteMaintenanceQuery reports success. Otherwise Status stays
       ' False and initialization is retried.
       If Status Then
 
@@ -738,7 +738,7 @@ Public Class StationManager
           If StnInfo.IsOnLine Then
             If StnInfo.LastTxTime.CompareTo(LastIdleCheck) <= 0 Then
               ' We found an online station whose last tx was more than the idle time ago, mark it offline
-              WoodTRACKCoreService.IsAuthorizedStation(StnInfo.StnMaster)
+              WoodTRACKCoreService.MarkStationOffLine(StnInfo.StnMaster)
               ' The offline status is built on a copy. OnStationStatusUpdate compares the stored
               ' status with the new one, and changing StnStatus in place would leave no difference
               ' to report.

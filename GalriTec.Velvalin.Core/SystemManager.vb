@@ -31,8 +31,8 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     Private fEventError As EventError = Nothing
     Private fEventQueue As BlockingQueue(Of SysEvent)
 
-    Private Shared fDBSvcStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameGalriTecCore, False, "")
-    Private Shared fWCFDriverStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameWCFDriver, False, "")
+    Private Shared fWoodTRACKDbStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameGalriTecCore, False, "")
+    Private Shared fCustomerDbStatus As ServiceStatus = New ServiceStatus(Settings.ServiceNameWCFDriver, False, "")
 
     Public Delegate Sub StateChangedDelegate(ByVal SysMgr As SystemManager, ByVal OldState As RunState, ByVal NewState As RunState)
     Public Event StateChanged As StateChangedDelegate
@@ -91,7 +91,7 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
         Catch ex As Exception
             ' Logged and not rethrown, so the thread still enters the wait loop and shared queries
             ' may find mStnMgr still Nothing.
-            AppLogger.LogMsgUncond(LogLevel.Err, "SystemManager.InitManager: Unhandled exception in InitManager. Exception: {0}", ex.Message & vbCrLf & "Full stack: " & CStr(ex.ToString))
+            AppLogger.LogMsgUncond(LogLevel.Err, "SystemManager.InitManager: Unhandled exception in InitManager. Exception: {0}", ex.Message & vbCrLf & "Full stack: " & ex.ToString)
         End Try
     End Sub
 
@@ -102,9 +102,9 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     Private Sub DBConnectionStateChanged(status As ServiceStatus)
         Select Case status.ServiceName
             Case Settings.ServiceNameGalriTecCore
-                fDBSvcStatus.SetState(status.IsOpen, status.ErrMsg)
+                fWoodTRACKDbStatus.SetState(status.IsOpen, status.ErrMsg)
             Case Settings.ServiceNameWCFDriver
-                fWCFDriverStatus.SetState(status.IsOpen, status.ErrMsg)
+                fCustomerDbStatus.SetState(status.IsOpen, status.ErrMsg)
         End Select
 
         RaiseEvent DatabaseConnectionStateChanged(status)
@@ -134,33 +134,33 @@ Public Class SystemManager : Inherits RenleTro.Threading.ThreadManager
     Public Shared Function GetDatabaseStatus() As List(Of ServiceStatus)
         ' Holds the shared status objects themselves, so changes to status below change the shared
         ' copies.
-        Dim statusList As New List(Of ServiceStatus) From {fDBSvcStatus, fWCFDriverStatus}
+        Dim statusList As New List(Of ServiceStatus) From {fWoodTRACKDbStatus, fCustomerDbStatus}
 
         For Each status In statusList 'you have to get the status property from the service
             Select Case status.ServiceName
                 Case Settings.ServiceNameGalriTecCore
-                    ' Every query calls StartWCFDriver, and CBool of its result becomes IsOpen.
-                    status.IsOpen = CBool(WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString()))
+                    ' Every query tests the connection, and its result becomes IsOpen.
+                    status.IsOpen = WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
                     ' State is only raised to Open here; a false result leaves the earlier state
                     ' as it was.
                     If status.IsOpen Then
                         status.state = ServiceStatus.ServiceState.Open
                     End If
-                    fDBSvcStatus.SetState(status.IsOpen, status.ErrMsg)
+                    fWoodTRACKDbStatus.SetState(status.IsOpen, status.ErrMsg)
                     Continue For
                 Case Settings.ServiceNameWCFDriver
-                    status.IsOpen = CBool(WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString()))
+                    status.IsOpen = WoodTRACKCoreService.TestConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
                     If status.IsOpen Then
                         status.state = ServiceStatus.ServiceState.Open
                     End If
-                    fWCFDriverStatus.SetState(status.IsOpen, status.ErrMsg)
+                    fCustomerDbStatus.SetState(status.IsOpen, status.ErrMsg)
                     Continue For
             End Select
         Next
 
         ' A new list each call, but with the same shared objects, so every caller sees later
         ' changes to them.
-        Return New List(Of ServiceStatus) From {fDBSvcStatus, fWCFDriverStatus}
+        Return New List(Of ServiceStatus) From {fWoodTRACKDbStatus, fCustomerDbStatus}
     End Function
 
     ''' <summary>

@@ -182,7 +182,7 @@ Partial Public Class WoodTRACKCoreService
     Return False
   End Function
 
-  Friend Shared Function TestConnection(ByVal connectionString As String) As Object
+  Friend Shared Function TestConnection(ByVal connectionString As String) As Boolean
     Dim result As Boolean = False
     Using conn As New SqlConnection(connectionString)
       result = OpenConnection(conn)
@@ -192,7 +192,6 @@ Partial Public Class WoodTRACKCoreService
     Dim logBuilder As New SqlConnectionStringBuilder(connectionString)
     logBuilder.Remove("Password")
     AppLogger.LogMsg(LogLevel.Debug, "Connection test of {0}: {1}", logBuilder.ConnectionString, result.ToString)
-    ' The Boolean is returned boxed as Object.
     Return result
   End Function
 

@@ -254,39 +254,39 @@ Partial Public Class WoodTRACKCoreService
 
 #End Region
 
-#Region "Get Existing Forklift Location"
+#Region "Get Highest Label Num"
 
     ''' <summary>
     ''' Only the first row is used. When no row is found this returns False and sets errorMsg to "FL
     ''' LOCATION NOT FOUND", so callers must tell that case apart from an exception message.
     ''' </summary>
-    Friend Shared Function GetExistingForkliftLocation(ByVal con As SqlConnection, ByVal labelNbr As String, ByRef errorMsg As String, ByRef forkliftLoc As String) As Boolean
+    Friend Shared Function GetHighestLabelNum(ByVal con As SqlConnection, ByVal direction As String, ByRef errorMsg As String, ByRef labelNum As String) As Boolean
 
         Dim found As Boolean = False
-        forkliftLoc = String.Empty
+        labelNum = String.Empty
 
         Try
 
             Using cmd As SqlCommand = con.CreateCommand
 
-                cmd.CommandText = My.Resources.GetExistingForkliftLocation
-                cmd.Parameters.AddWithValue(VelvalinCore.VelvalinLabelConstants.DIRECTION, labelNbr)
+                cmd.CommandText = My.Resources.GetHighestLabelNum
+                cmd.Parameters.AddWithValue(VelvalinCore.VelvalinLabelConstants.DIRECTION, direction)
 
                 Using reader = cmd.ExecuteReader
 
-                    ' forkliftLoc stays String.Empty unless a row is read.
+                    ' labelNum stays String.Empty unless a row is read.
                     If reader.Read Then
-                        forkliftLoc = GetStringValue(reader(NameOf(VelvalinCore.VelvalinLabelConstants.LABELNUM)), "", False)
+                        labelNum = GetStringValue(reader(NameOf(VelvalinCore.VelvalinLabelConstants.LABELNUM)), "", False)
                         found = True
                     Else
-                        'no location found; is expected; we don't really care
+                        'no label found; is expected; we don't really care
                         errorMsg = "FL LOCATION NOT FOUND"
                     End If
                 End Using
             End Using
 
         Catch ex As Exception
-            AppLogger.LogMsg(LogLevel.Degraded, My.Resources.GetExistingForkliftLocationError, New Object() {ex.Message})
+            AppLogger.LogMsg(LogLevel.Degraded, My.Resources.GetHighestLabelNumError, New Object() {ex.Message})
             errorMsg = ex.Message
         End Try
 
@@ -330,7 +330,7 @@ Partial Public Class WoodTRACKCoreService
             End Using
 
         Catch ex As Exception
-            AppLogger.LogMsg(LogLevel.Degraded, My.Resources.GetICWithNoProductSizeError, New Object() {ex.Message})
+            AppLogger.LogMsg(LogLevel.Degraded, My.Resources.GetFGItemCodeListError, New Object() {ex.Message})
             errorMsg = ex.Message
         End Try
 

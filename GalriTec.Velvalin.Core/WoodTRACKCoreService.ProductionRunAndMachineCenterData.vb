@@ -22,7 +22,7 @@ Partial Public Class WoodTRACKCoreService
     ''' back with the same values and cannot be changed here. Returns True only when at least one
     ''' row was updated.
     ''' </summary>
-    Friend Shared Function CreateProdRunMasterUpdate(ByVal cmd As SqlCommand, ProdRunMaster As ProductionRunMaster, ByRef strMessage As String) As Boolean
+    Friend Shared Function UpdateProductionRunMaster(ByVal cmd As SqlCommand, ProdRunMaster As ProductionRunMaster, ByRef strMessage As String) As Boolean
 
         Try
 
@@ -67,7 +67,7 @@ Partial Public Class WoodTRACKCoreService
             Return cmd.ExecuteNonQuery > 0
 
         Catch ex As System.Exception
-            CreateProdRunMasterUpdate = False
+            UpdateProductionRunMaster = False
             strMessage = ex.Message
         End Try
 
@@ -80,7 +80,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Nothing, and strMessage is set only on an exception. The connection must already be open
     ''' because this method never opens it, and ExecuteReader throws on a closed connection.
     ''' </summary>
-    Friend Shared Function GetProdRunMaster(ByVal conn As SqlConnection, ByVal machineCenter As String, ByVal prodRun As String, ByRef strMessage As String, ByRef prodRunMaster As ProductionRunMaster) As Boolean
+    Friend Shared Function GetProdRunMaster(ByVal conn As SqlConnection, ByVal machineCenter As String, ByVal machineId As String, ByRef strMessage As String, ByRef prodRunMaster As ProductionRunMaster) As Boolean
 
         GetProdRunMaster = False
         prodRunMaster = Nothing
@@ -91,7 +91,7 @@ Partial Public Class WoodTRACKCoreService
                                 "WHERE pm.MachineCenter = @machinecenter AND pm.MachineId = @machineid "
 
                 cmd.Parameters.AddWithValue("@machinecenter", machineCenter)
-                cmd.Parameters.AddWithValue("@machineid", prodRun)
+                cmd.Parameters.AddWithValue("@machineid", machineId)
 
                 Using dreader As SqlDataReader = cmd.ExecuteReader
 
@@ -137,7 +137,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Returns one MachineCenter per requirement row for the given center. The result is True only
     ''' when at least one row was read. The connection must already be open.
     ''' </summary>
-    Friend Shared Function GetMachineCenterReqNew(ByVal conn As SqlConnection, ByVal machineCenter As String, ByRef strMessage As String, ByRef machCenterList As List(Of MachineCenter)) As Boolean
+    Friend Shared Function GetMachineCenterInfoListByMachineCenter(ByVal conn As SqlConnection, ByVal machineCenter As String, ByRef strMessage As String, ByRef machCenterList As List(Of MachineCenter)) As Boolean
 
         Dim bRtn As Boolean = False
 
@@ -202,12 +202,12 @@ Partial Public Class WoodTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Same column mapping as GetMachineCenterReqNew, but for every machine center, sorted by
-    ''' center name. Keep the two mappings in step when MachineCenterFieldRequirements gains or
-    ''' loses a column. Returns True only when the table has at least one row, and always gives back
-    ''' a list.
+    ''' Same column mapping as GetMachineCenterInfoListByMachineCenter, but for every machine center,
+    ''' sorted by center name. Keep the two mappings in step when MachineCenterFieldRequirements gains
+    ''' or loses a column. Returns True only when the table has at least one row, and always gives
+    ''' back a list.
     ''' </summary>
-    Friend Shared Function GetTableSetupMasterReqAll(ByVal conn As SqlConnection, ByRef strMessage As String, ByRef machCenterList As List(Of MachineCenter)) As Boolean
+    Friend Shared Function GetMachineCenterInfoListAll(ByVal conn As SqlConnection, ByRef strMessage As String, ByRef machCenterList As List(Of MachineCenter)) As Boolean
 
         Dim bRtn As Boolean = False
 

@@ -29,13 +29,13 @@ Partial Public Class WoodTRACKCoreService
         Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
                     ' The name reported is the Internal method's name, not the contract
                     ' method's, because GetCurrentMethod is evaluated here. Handlers run
                     ' synchronously before the query, so a slow handler adds to every call's
                     ' time.
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     If Not GetUnitMastersForDateRange(conn, StartDate, EndDate, userMsg, retval.UnitMasterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get mapping data.")
                         GoTo _ReturnRetval
@@ -62,7 +62,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function
@@ -87,9 +87,9 @@ _ReturnRetval:
         Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     If Not GetSageUnitMasters(conn, UnitID, userMsg, retval.SageUnitMasterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get mapping data.")
                         GoTo _ReturnRetval
@@ -111,7 +111,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function
@@ -133,9 +133,9 @@ _ReturnRetval:
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
                 Dim SqlCmd As SqlCommand = conn.CreateCommand
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     Dim tkTrans As SqlTransaction = conn.BeginTransaction(Reflection.MethodInfo.GetCurrentMethod.Name)
                     ' SqlClient requires every command on a connection with a pending local
                     ' transaction to carry that transaction. Without this assignment the
@@ -146,7 +146,7 @@ _ReturnRetval:
                     ' whether to commit or roll back below.
                     If isSuccess Then
                         retval.ClearError()
-                        LogMsg(LogLevel.DEBUG_, "Inserting data.")
+                        LogMsg(LogLevel.Debug, "Inserting data.")
                         isSuccess = SaveProductionRun(SqlCmd, pProductionRunMaster, retval.ErrMsg)
                     End If
 
@@ -158,13 +158,13 @@ _ReturnRetval:
                             tkTrans.Commit()
                             retval.ClearError()
                         Catch ex As Exception
-                            LogMsg(LogLevel.ERROR_, "Commit Exception Type: {0}", ex.Message)
+                            LogMsg(LogLevel.Error, "Commit Exception Type: {0}", ex.Message)
                             retval.SetError(ErrorCode.TransactionError, ex.Message)
                             Try
                                 isSuccess = False
                                 tkTrans.Rollback()
                             Catch ex2 As Exception
-                                LogMsg(LogLevel.ERROR_, "Rollback Exception Type: {0}", ex2.Message)
+                                LogMsg(LogLevel.Error, "Rollback Exception Type: {0}", ex2.Message)
                             End Try
                         End Try
                     Else
@@ -175,7 +175,7 @@ _ReturnRetval:
                         Try
                             tkTrans.Rollback()
                         Catch ex2 As Exception
-                            LogMsg(LogLevel.ERROR_, "Rollback Exception Type: {0}", ex2.Message)
+                            LogMsg(LogLevel.Error, "Rollback Exception Type: {0}", ex2.Message)
                         End Try
                     End If
                 ElseIf stnInfo Is Nothing OrElse stnInfo.IsError = True Then
@@ -193,7 +193,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
 
         ' The timestamp is taken after the connection is released. It comes from the server's
         ' local clock, not UTC.
@@ -217,9 +217,9 @@ _ReturnRetval:
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
                 Dim SqlCmd As SqlCommand = conn.CreateCommand
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     Dim tkTrans As SqlTransaction = conn.BeginTransaction(Reflection.MethodInfo.GetCurrentMethod.Name)
                     ' Same rule as in the insert path: the command must be enlisted in the
                     ' open transaction or SqlClient rejects it.
@@ -227,8 +227,8 @@ _ReturnRetval:
 
                     If isSuccess Then
                         retval.ClearError()
-                        LogMsg(LogLevel.DEBUG_, "Inserting data.")
-                        isSuccess = CreateProdRunMasterUpdate(SqlCmd, pProductionRunMaster, retval.ErrMsg)
+                        LogMsg(LogLevel.Debug, "Inserting data.")
+                        isSuccess = UpdateProductionRunMaster(SqlCmd, pProductionRunMaster, retval.ErrMsg)
                     End If
 
                     If isSuccess Then
@@ -236,13 +236,13 @@ _ReturnRetval:
                             tkTrans.Commit()
                             retval.ClearError()
                         Catch ex As Exception
-                            LogMsg(LogLevel.ERROR_, "Commit Exception Type: {0}", ex.Message)
+                            LogMsg(LogLevel.Error, "Commit Exception Type: {0}", ex.Message)
                             retval.SetError(ErrorCode.TransactionError, ex.Message)
                             Try
                                 isSuccess = False
                                 tkTrans.Rollback()
                             Catch ex2 As Exception
-                                LogMsg(LogLevel.ERROR_, "Rollback Exception Type: {0}", ex2.Message)
+                                LogMsg(LogLevel.Error, "Rollback Exception Type: {0}", ex2.Message)
                             End Try
                         End Try
                     Else
@@ -250,7 +250,7 @@ _ReturnRetval:
                         Try
                             tkTrans.Rollback()
                         Catch ex2 As Exception
-                            LogMsg(LogLevel.ERROR_, "Rollback Exception Type: {0}", ex2.Message)
+                            LogMsg(LogLevel.Error, "Rollback Exception Type: {0}", ex2.Message)
                         End Try
                     End If
                 ElseIf stnInfo Is Nothing OrElse stnInfo.IsError = True Then
@@ -268,7 +268,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{2}({0}) completed. Time to complete: {3}", DateTime.Now.ToString, "***", sSource, sw.ElapsedMilliseconds.ToString)
 
         retval.CurrentTime = DateTime.Now()
         Return retval
@@ -291,9 +291,9 @@ _ReturnRetval:
         Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
                     If Not GetProdRunMaster(conn, MachineCenter, MachineID, userMsg, productionRunInfo) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get ProductionRunMaster data.")
                         GoTo _ReturnRetval
@@ -321,7 +321,7 @@ _ReturnRetval:
         End Using
 
         sw.Stop()
-        LogMsg(LogLevel.DEBUG_, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function
@@ -341,10 +341,10 @@ _ReturnRetval:
         Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetMachineCenterReqNew(conn, MachineCenter, userMsg, retval.MachineCenterList) Then
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    If Not GetMachineCenterInfoListByMachineCenter(conn, MachineCenter, userMsg, retval.MachineCenterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get MachineCenterInfo data.")
                         GoTo _ReturnRetval
                     End If
@@ -368,7 +368,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function
@@ -388,10 +388,10 @@ _ReturnRetval:
         Using conn As SqlConnection = New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             Dim sTitle As String = ""
             If OpenConnection(conn, sTitle) Then
-                stnInfo = FindStationBy(conn, AuthToken)
+                stnInfo = GetStationByToken(conn, AuthToken)
                 If stnInfo IsNot Nothing AndAlso stnInfo.IsError = False Then
-                    RaiseEvent clientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
-                    If Not GetTableSetupMasterReqAll(conn, userMsg, retval.MachineCenterList) Then
+                    RaiseEvent ClientTransactionReceived(stnInfo, Reflection.MethodInfo.GetCurrentMethod.Name)
+                    If Not GetMachineCenterInfoListAll(conn, userMsg, retval.MachineCenterList) Then
                         retval.SetError(ErrorCode.TransactionError, "Error attempting to get MachineCenterInfo data.")
                         GoTo _ReturnRetval
                     End If
@@ -415,7 +415,7 @@ _ReturnRetval:
 
         sw.Stop()
 
-        LogMsg(LogLevel.DEBUG_, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Debug, "{0} completed. Time to complete: {1}", sSource, sw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function

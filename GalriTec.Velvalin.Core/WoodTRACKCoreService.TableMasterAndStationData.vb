@@ -190,7 +190,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Looks a workstation up by activation key. The returned StationMaster always carries an error
     ''' state, so callers check that state rather than testing for Nothing.
     ''' </summary>
-    Friend Shared Function GetStationBy(en As SqlConnection, aKey As String) As StationMaster
+    Friend Shared Function GetStationByActivationKey(en As SqlConnection, activationKey As String) As StationMaster
         ' Starts in an error state so that any path that does not reach a data row still reports a
         ' failure.
         Dim station As New StationMaster(ErrorCode.NOT_HANDLED_EXCEPTION, "no result")
@@ -200,7 +200,7 @@ Partial Public Class WoodTRACKCoreService
                 ' not the raw column name.
                 cmd.CommandText = "SELECT [KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC] AS [TM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP], [KDM_LKEY] FROM [KDM_MODU_MASTER] WHERE ([KDM_AKEY] = @Key)"
                 'add parameters
-                cmd.Parameters.AddWithValue("@Key", aKey)
+                cmd.Parameters.AddWithValue("@Key", activationKey)
                 'execute command
                 Using reader As SqlDataReader = cmd.ExecuteReader
                     ' Only the first matching row is used. Any further rows with the same key are
@@ -235,7 +235,7 @@ Partial Public Class WoodTRACKCoreService
     ''' <summary>
     ''' Looks a workstation up by its authentication token (KDM_AUTH_TOKEN).
     ''' </summary>
-    Private Shared Function FindStationBy(en As SqlConnection, aKey As String) As StationMaster
+    Private Shared Function GetStationByToken(en As SqlConnection, authToken As String) As StationMaster
         ' This preset code and message are returned unchanged when an exception is thrown, because
         ' the catch block only logs.
         Dim station As StationMaster = New StationMaster(ErrorCode.NOT_HANDLED_EXCEPTION, "reached end of function without result")
@@ -243,7 +243,7 @@ Partial Public Class WoodTRACKCoreService
             Using cmd As SqlCommand = en.CreateCommand
                 cmd.CommandText = "SELECT [KDM_STATION], [KDM_LOC_TYPE], [KDM_DESC] AS [TM_DESC], [KDM_CR_DATE], [KDM_AKEY], [KDM_IPADDR], [KDM_AUTH_TOKEN], [KDM_TIMESTAMP], [KDM_LKEY] FROM [KDM_MODU_MASTER] WHERE ([KDM_AUTH_TOKEN] = @Token)"
                 'add parameters
-                cmd.Parameters.AddWithValue("@Token", aKey)
+                cmd.Parameters.AddWithValue("@Token", authToken)
                 'execute command
                 Using reader As SqlDataReader = cmd.ExecuteReader
                     If reader.Read Then
@@ -274,7 +274,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Clears the token and stamps the current local time, both in the passed object and in the
     ''' database row for item.Name.
     ''' </summary>
-    Private Shared Function UpdateStationTokens(en As SqlConnection, ByRef item As StationMaster) As Boolean
+    Private Shared Function ClearStationToken(en As SqlConnection, ByRef item As StationMaster) As Boolean
         Dim success As Boolean = False
         ' The in-memory values change before the UPDATE runs, so they stay changed even when the
         ' update fails.
@@ -301,7 +301,7 @@ Partial Public Class WoodTRACKCoreService
     ''' Writes the IP, token and timestamp for the row named item.Name. The connection must already
     ''' be open.
     ''' </summary>
-    Friend Shared Function CommitStationWith(en As SqlConnection, item As StationMaster) As Boolean
+    Friend Shared Function UpdateStationAuth(en As SqlConnection, item As StationMaster) As Boolean
         Dim success As Boolean = False
         Try
             Using cmd As SqlCommand = en.CreateCommand
@@ -361,20 +361,19 @@ Partial Public Class WoodTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Opens its own connection and clears the station's token through UpdateStationTokens.
+    ''' Opens its own connection and clears the station's token through ClearStationToken.
     ''' </summary>
-    Friend Shared Function IsAuthorizedStation(aStation As StationMaster) As Boolean
+    Friend Shared Function MarkStationOffLine(aStation As StationMaster) As Boolean
         Dim result As Boolean = False
         Try
             Using en As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
                 'open the connection for this session
-                Dim dummy As String = String.Empty
-                ' The error text from TryOpenConnection is discarded. A failed open simply leaves
+                ' The error text from OpenConnection is discarded. A failed open simply leaves
                 ' the result False.
-                If OpenConnection(en, dummy) Then
+                If OpenConnection(en) Then
                     ' True only when the connection opened and exactly one station row was
                     ' updated.
-                    result = UpdateStationTokens(en, aStation)
+                    result = ClearStationToken(en, aStation)
                 End If
                 'close the connection
                 If en.State = ConnectionState.Open Then

@@ -41,7 +41,7 @@ Partial Public Class WoodTRACKCoreService
             If OpenConnection(cn) Then
                 Dim trans As SqlTransaction
                 Dim cmd As SqlCommand = cn.CreateCommand()
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 ' A Nothing station falls through with no change, so the caller gets the initial
                 ' UnknownError and no transaction is opened.
@@ -112,7 +112,7 @@ Partial Public Class WoodTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Same flow as the insert, with UpdateTableMaster in place of InsertTableMaster.
+    ''' Same flow as the insert, with UpdateTableMaster in place of AddTableMaster.
     ''' </summary>
     Public Shared Function InternalTableMaster_Update(AuthToken As String, pTableMaster As TableMaster) As CoreResponse
 
@@ -127,7 +127,7 @@ Partial Public Class WoodTRACKCoreService
             If OpenConnection(cn) Then
                 Dim trans As SqlTransaction
                 Dim cmd As SqlCommand = cn.CreateCommand()
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 If station Is Nothing Then
                 Else
@@ -201,7 +201,7 @@ Partial Public Class WoodTRACKCoreService
             ' Lookups read straight off the connection with no transaction, unlike the insert and
             ' update paths.
             If OpenConnection(cn) Then
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
@@ -248,7 +248,7 @@ Partial Public Class WoodTRACKCoreService
 
         Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             If OpenConnection(cn) Then
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
@@ -293,7 +293,7 @@ Partial Public Class WoodTRACKCoreService
 
         Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             If OpenConnection(cn) Then
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
@@ -350,7 +350,7 @@ Partial Public Class WoodTRACKCoreService
 
         Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             If OpenConnection(cn) Then
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 ' An unknown or failing token ends the log-off without any signal to the caller,
                 ' since this is a Sub and returns nothing.
@@ -365,12 +365,12 @@ Partial Public Class WoodTRACKCoreService
                 ' 2) Set the stationLogin record AsLoggedON = 0
                 ' Secondly, we won't have a valid sessionID; In which case we don't need to do anything.
 
-                If Not UpdateStationTokens(cn, station) Then
+                If Not ClearStationToken(cn, station) Then
                     AppLogger.LogMsg(LogLevel.Warn, "The authtoken did not actually result in a station turning on. StationInformation:[{0}] DEBUG", station.ToString)
                 End If
 
                 ' This fires whenever the token resolved to a station. That includes the case
-                ' where LogStationOffWithAuthToken returned False and only the warning above was
+                ' where ClearStationToken returned False and only the warning above was
                 ' written.
                 RaiseEvent ClientConnectionChanged(station, False)
 
@@ -400,7 +400,7 @@ Partial Public Class WoodTRACKCoreService
         Using cn As New SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             If OpenConnection(cn) Then
                 ' Step 1: Get the station's information
-                station = FindStationBy(cn, AuthToken)
+                station = GetStationByToken(cn, AuthToken)
 
                 If station Is Nothing Then
                 ElseIf station.IsError Then
@@ -429,7 +429,7 @@ Partial Public Class WoodTRACKCoreService
     ''' the caller. Parameters are cleared first so the same command can be reused for several
     ''' labels.
     ''' </summary>
-    Friend Shared Function InsertNewEvermarkLabelForStation(ByVal sqlCmd As SqlCommand, ByVal station As VelvalinLabel, ByRef out_Msg As String) As Boolean
+    Friend Shared Function InsertNewEvermarkLabelForStation(ByVal sqlCmd As SqlCommand, ByVal label As VelvalinLabel, ByRef out_Msg As String) As Boolean
         Dim status As Boolean = False
 
         Try
@@ -466,29 +466,29 @@ Partial Public Class WoodTRACKCoreService
                                  VALUES(
                                  	@l0, @i1, @s2, @l32, @b3, @p4, @l5, @w6, @s7, @g8, @t9, @t10, @v11, @w12, @c13, @p14, @c15, @f16, @n17, @d18, @d19, @m20, @m21
                                  )"
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l0", station.LabelNum, 50, False))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@i1", station.ItemCode, 100, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@s2", station.ProductSize, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l32", station.LF, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@b3", station.BF, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@p4", station.PC, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l5", station.Lengths, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@w6", station.Width, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@s7", station.Species, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@g8", station.Grade, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@t9", station.Thickness, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@t10", station.Type, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@v11", station.Vendor, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@w12", station.WorkCenter, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@c13", station.CountedBy, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@p14", station.Ply, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@c15", station.Cap, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@f16", station.Fill, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@n17", station.NumOfFill, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@d18", station.DateField, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@d19", station.Direction, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@m20", station.MachineCenter, 50, True))
-            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@m21", station.MachineID, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l0", label.LabelNum, 50, False))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@i1", label.ItemCode, 100, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@s2", label.ProductSize, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l32", label.LF, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@b3", label.BF, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@p4", label.PC, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@l5", label.Lengths, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@w6", label.Width, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@s7", label.Species, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@g8", label.Grade, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@t9", label.Thickness, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@t10", label.Type, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@v11", label.Vendor, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@w12", label.WorkCenter, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@c13", label.CountedBy, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@p14", label.Ply, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@c15", label.Cap, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@f16", label.Fill, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@n17", label.NumOfFill, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@d18", label.DateField, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@d19", label.Direction, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@m20", label.MachineCenter, 50, True))
+            sqlCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@m21", label.MachineID, 50, True))
 
             ' ExecuteNonQuery returns the affected row count, so a single-row insert gives 1 and
             ' status becomes True. A count of zero leaves status False without touching out_Msg.

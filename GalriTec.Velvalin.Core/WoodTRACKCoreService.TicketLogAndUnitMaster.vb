@@ -40,7 +40,7 @@ Partial Public Class WoodTRACKCoreService
             If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(cConn, AuthToken)
+                pClientData = GetStationByToken(cConn, AuthToken)
                 ' Both a Nothing result and a result flagged IsError count as failed
                 ' authentication, and neither the event nor any data access follows.
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
@@ -129,14 +129,14 @@ Partial Public Class WoodTRACKCoreService
             If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(cConn, AuthToken)
+                pClientData = GetStationByToken(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
                     RaiseEvent ClientTransactionReceived(pClientData, "InternalTicketLog_GetHighestLabelNum")
                     '
                     '   Triggers the data access object to query the highest Label Number.
-                    If (GetExistingForkliftLocation(cConn, Direction, strMsg, strLabelNum) = False) Then
+                    If (GetHighestLabelNum(cConn, Direction, strMsg, strLabelNum) = False) Then
                         ' Same convention as in InternalTicketLog_GetByLabelNum: an empty strMsg
                         ' means nothing was found, and a non-empty one means the query failed.
                         If (strMsg = String.Empty) Then
@@ -219,7 +219,7 @@ Partial Public Class WoodTRACKCoreService
             If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(cConn, AuthToken)
+                pClientData = GetStationByToken(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
@@ -299,7 +299,7 @@ Partial Public Class WoodTRACKCoreService
                 Dim pCmd As SqlCommand = pConn.CreateCommand
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(pConn, AuthToken)
+                pClientData = GetStationByToken(pConn, AuthToken)
                 ' Authentication runs on the open connection before the transaction begins, so the
                 ' station lookup is not part of the transaction. Once BeginTransaction is called,
                 ' ADO.NET requires every command on this connection to carry that transaction,
@@ -439,7 +439,7 @@ Partial Public Class WoodTRACKCoreService
                 Dim pCmd As SqlCommand = pConn.CreateCommand
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(pConn, AuthToken)
+                pClientData = GetStationByToken(pConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
@@ -572,7 +572,7 @@ Partial Public Class WoodTRACKCoreService
             If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(cConn, AuthToken)
+                pClientData = GetStationByToken(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.
@@ -649,7 +649,7 @@ Partial Public Class WoodTRACKCoreService
             If (OpenConnection(cConn, strError)) Then
                 '
                 '   Checks the client authentication and role values.
-                pClientData = FindStationBy(cConn, AuthToken)
+                pClientData = GetStationByToken(cConn, AuthToken)
                 If (pClientData IsNot Nothing AndAlso pClientData.IsError = False) Then
                     '
                     '   Signals that a client transaction has been conducted.

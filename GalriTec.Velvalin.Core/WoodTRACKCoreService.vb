@@ -77,7 +77,7 @@ Partial Public Class WoodTRACKCoreService
         Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
             If OpenConnection(dbConn) Then
 
-                Dim Station As StationMaster = GetStationBy(dbConn, ActivationKey)
+                Dim Station As StationMaster = GetStationByActivationKey(dbConn, ActivationKey)
                 If Station.IsError Then
                     If Station.ErrCode = ErrorCode.NO_STATION_BY_NAME Then
                         rtn.SetError(ErrorCode.StationNotAuthorized, "Cannot authenticate workstation.  Activation Key Not Found.")
@@ -101,7 +101,7 @@ Partial Public Class WoodTRACKCoreService
                             Station.IPAddress = ClientIP
                             Station.AuthToken = rtn.AuthToken
 
-                            If Not CommitStationWith(dbConn, Station) Then
+                            If Not UpdateStationAuth(dbConn, Station) Then
                                 rtn.SetError(ErrorCode.TXDBError, "")
                             End If
                         Else
@@ -140,7 +140,7 @@ Partial Public Class WoodTRACKCoreService
         Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
 
             If OpenConnection(dbConn) Then
-                StationAuth = FindStationBy(dbConn, AuthToken)
+                StationAuth = GetStationByToken(dbConn, AuthToken)
 
                 If Not StationAuth Is Nothing Then
 
@@ -247,7 +247,7 @@ Partial Public Class WoodTRACKCoreService
         Using dbConn As New SqlClient.SqlConnection(GlobalFunctions.CreateSQLWoodTRACKConnectionString())
 
             If OpenConnection(dbConn) Then
-                StationAuth = FindStationBy(dbConn, AuthToken)
+                StationAuth = GetStationByToken(dbConn, AuthToken)
 
                 If Not StationAuth Is Nothing Then
 

@@ -9,7 +9,6 @@ Namespace RenleTro.Logger
         Trace = 0
         Diagnostic = 1
         Debug = 2
-        DEBUG_ = 2
         Info = 3
         Init = 3
         Warn = 4
@@ -17,7 +16,6 @@ Namespace RenleTro.Logger
         Degraded = 4
         Err = 5
         [Error] = 5
-        ERROR_ = 5
         Severe = 6
         Critical = 7
         Fatal = 8

@@ -68,9 +68,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property GetExistingForkliftLocation() As String
+        Friend ReadOnly Property GetHighestLabelNum() As String
             Get
-                Return ResourceManager.GetString("GetExistingForkliftLocation", resourceCulture)
+                Return ResourceManager.GetString("GetHighestLabelNum", resourceCulture)
             End Get
         End Property
 
@@ -128,15 +128,15 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property GetExistingForkliftLocationError() As String
+        Friend ReadOnly Property GetHighestLabelNumError() As String
             Get
-                Return ResourceManager.GetString("GetExistingForkliftLocationError", resourceCulture)
+                Return ResourceManager.GetString("GetHighestLabelNumError", resourceCulture)
             End Get
         End Property
 
-        Friend ReadOnly Property GetICWithNoProductSizeError() As String
+        Friend ReadOnly Property GetFGItemCodeListError() As String
             Get
-                Return ResourceManager.GetString("GetICWithNoProductSizeError", resourceCulture)
+                Return ResourceManager.GetString("GetFGItemCodeListError", resourceCulture)
             End Get
         End Property
 
