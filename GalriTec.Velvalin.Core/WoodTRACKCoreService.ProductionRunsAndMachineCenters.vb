@@ -116,9 +116,9 @@ _ReturnRetval:
         Return retval
     End Function
     Public Function ProductionRunMaster_Insert(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse Implements ICoreService.ProductionRunMaster_Insert
-        Return InternalProdRunMstr_Insert(AuthToken, pProductionRunMaster)
+        Return InternalProductionRunMaster_Insert(AuthToken, pProductionRunMaster)
     End Function
-    Public Shared Function InternalProdRunMstr_Insert(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse
+    Public Shared Function InternalProductionRunMaster_Insert(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse
         ' This method uses the same token check and event as the lookups, then runs one insert
         ' inside a transaction named after this method. Only the two write methods stamp
         ' CurrentTime.
@@ -201,9 +201,9 @@ _ReturnRetval:
         Return retval
     End Function
     Public Function ProductionRunMaster_Update(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse Implements ICoreService.ProductionRunMaster_Update
-        Return InternalProdRunMstr_Update(AuthToken, pProductionRunMaster)
+        Return InternalProductionRunMaster_Update(AuthToken, pProductionRunMaster)
     End Function
-    Public Shared Function InternalProdRunMstr_Update(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse
+    Public Shared Function InternalProductionRunMaster_Update(AuthToken As String, ByVal pProductionRunMaster As ProductionRunMaster) As CoreResponse
         ' This method is the update counterpart of the insert. The single update runs in its
         ' own transaction with the same commit and rollback handling.
         Dim sw As Stopwatch = Stopwatch.StartNew
