@@ -144,12 +144,10 @@ Friend Module GlobalFunctions
         Return appData
     End Function
     Friend Function CreateSQLWoodTRACKConnectionString() As String
-        Dim connectionStrBuilder As New SqlClient.SqlConnectionStringBuilder
         Return CreateSQLConnectionString(App.Configuration.SQLWoodTRACKDataSource, App.Configuration.SQLWoodTRACKInitialCatalog,
                                         App.Configuration.SQLWoodTRACKIntegratedSecurity, App.Configuration.SQLWoodTRACKUser, App.Configuration.SQLWoodTRACKPassword)
     End Function
     Friend Function CreateSQLCustomerConnectionString() As String
-        Dim connectionStrBuilder As New SqlClient.SqlConnectionStringBuilder
         Return CreateSQLConnectionString(App.Configuration.SQLCustomerDataSource, App.Configuration.SQLCustomerInitialCatalog,
                                         App.Configuration.SQLCustomerIntegratedSecurity, App.Configuration.SQLCustomerUser, App.Configuration.SQLCustomerPassword)
     End Function

@@ -25,7 +25,7 @@ Public Class frmMain
     Private _CoreCltSvcMonitor As ServiceMonitor
     Private _HostCltSvcMonitor As ServiceMonitor
     Private _MinimizeToSysTray As Boolean = False
-    Private _mgrMinToSysTry As MinToSysTrayMgr
+    Private _mgrMinToSysTray As MinToSysTrayMgr
     Private _Stations As List(Of StationMaster)
     Private _SvcStatuses As List(Of ServiceStatus)
     Private _core As CoreUIClientControl
@@ -48,14 +48,14 @@ Public Class frmMain
 
         ' The tray manager must exist before RestoreWindowState, because the MinimizeToSysTray
         ' setter only forwards Enabled to an existing manager.
-        _mgrMinToSysTry = New MinToSysTrayMgr(Me, True)
+        _mgrMinToSysTray = New MinToSysTrayMgr(Me, True)
 
         RestoreWindowState()
 
         chkKeepWindowOnTop.Checked = Me.TopMost
         ' Reads the manager's own Enabled state so the checkbox reflects what the manager will
         ' actually do.
-        chkMinimizeToSysTray.Checked = If(_mgrMinToSysTry IsNot Nothing, _mgrMinToSysTry.Enabled, False)
+        chkMinimizeToSysTray.Checked = If(_mgrMinToSysTray IsNot Nothing, _mgrMinToSysTray.Enabled, False)
 
         Refresh()
 
@@ -153,8 +153,8 @@ Public Class frmMain
 
             If (Not value = _MinimizeToSysTray) Then
                 _MinimizeToSysTray = value
-                If (_mgrMinToSysTry IsNot Nothing) Then
-                    _mgrMinToSysTry.Enabled = _MinimizeToSysTray
+                If (_mgrMinToSysTray IsNot Nothing) Then
+                    _mgrMinToSysTray.Enabled = _MinimizeToSysTray
                 End If
                 chkMinimizeToSysTray.Checked = Me.MinimizeToSysTray
             End If
@@ -448,7 +448,6 @@ Public Class frmMain
         If (status Is Nothing) Then
             status = New StationStatus()
         End If
-        Dim x As Boolean = status.IsEnabled
 
         If (status.IsEnabled) Then
             setCellContent(row.Cells(5), "Is Enable", Color.Black, Color.LimeGreen)
@@ -727,8 +726,7 @@ Public Class frmMain
         ' valid IPv4 address.
         If (e.ColumnIndex = 2) Then
             Dim ipAddress = (dgvStationStatus.CurrentCell.Value.ToString)
-            Dim x = Regex.IsMatch(ipAddress, "^(?:" & VALID_IPV4_ADDRESS_REGEX_STRING & ")$")
-            If (x) Then
+            If (Regex.IsMatch(ipAddress, "^(?:" & VALID_IPV4_ADDRESS_REGEX_STRING & ")$")) Then
                 Process.Start(App.Configuration.PathToTVNC, ipAddress & " -passwd ""<VNC_PASSWORD>"" -scale 100")
             End If
         End If
