@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports GalriTec.Velvalin.Core
 
-''' <summary>The monitor's service (C10), station tracking (C11) and purge (C13) on a running core.</summary>
+''' <summary>The monitor's service, station tracking and purge on a running core.</summary>
 <Collection("core")>
 Public Class CoreServiceTests
     Private ReadOnly mHost As CoreHost

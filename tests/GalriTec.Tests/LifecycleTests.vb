@@ -1,5 +1,5 @@
 ''' <summary>
-''' Start and stop (C1), the database state (C12) and the settings file (C14): each test starts its own
+''' Start and stop, the database state and the settings file: each test starts its own
 ''' stand-in and core, since it stops one of them.
 ''' </summary>
 Public Class LifecycleTests

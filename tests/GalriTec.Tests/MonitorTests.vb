@@ -24,7 +24,7 @@ Public Class MonitorCollection
     Implements ICollectionFixture(Of MonitorFixture)
 End Class
 
-''' <summary>The monitor's jobs (U1..U7) through frmMain and the classes it creates.</summary>
+''' <summary>The monitor's jobs through frmMain and the classes it creates.</summary>
 <Collection("monitor")>
 Public Class MonitorTests
     Private Const CoreOnline As String = "Monitoring Core Service is Online"

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The stations' service (C2..C9): each operation from its contract method to the stand-in and back.
+''' The stations' service: each operation from its contract method to the stand-in and back.
 ''' The jobs behind sign-in start from a station row that already holds a token.
 ''' </summary>
 <Collection("core")>
