@@ -83,13 +83,12 @@ Public Class AppConfig
         Dim dataPath = GlobalFunctions.CommonApplicationDataDirectory
         If Not IO.Directory.Exists(dataPath) Then IO.Directory.CreateDirectory(dataPath)
 
-        Dim loConfig = New ConfigurationFileConfigurationProvider(Of AppConfig)() With {
+        Return New ConfigurationFileConfigurationProvider(Of AppConfig)() With {
             .ConfigurationSection = sectionName,
             .ConfigurationFile = IO.Path.Combine(dataPath, ConfigFileName),
             .EncryptionKey = "Ephed2imp",
             .PropertiesToEncrypt = ""
         }
-        Return loConfig
     End Function
 
 End Class
